@@ -362,7 +362,7 @@ Module GlobalVariables
         Try
             Dim oProcess As New Process
 
-            oProcess.StartInfo.WorkingDirectory = sWorkingDirectory
+            oProcess.StartInfo.WorkingDirectory = sWorkingDirectory.TrimEnd("\"c)
             oProcess.StartInfo.FileName = sProgram
             oProcess.StartInfo.Arguments = sArgs
             If bHidden Then
@@ -383,7 +383,7 @@ Module GlobalVariables
         Try
             Dim oProcess As New Process
 
-            oProcess.StartInfo.WorkingDirectory = sWorkingDirectory
+            oProcess.StartInfo.WorkingDirectory = sWorkingDirectory.TrimEnd("\"c)
             oProcess.StartInfo.FileName = sProgram
             oProcess.StartInfo.Arguments = sArgs
             If bHidden Then
