@@ -650,6 +650,7 @@ Module GlobalVariables
         Dim folder As New System.IO.DirectoryInfo(path)
         Try
             For Each subfolder As System.IO.DirectoryInfo In folder.GetDirectories()
+                If Not bFindMultiple AndAlso alRetDirectories.Count >= 1 Then Exit Sub
                 If InStr(subfolder.Name.ToLower, sSearchString.ToLower) > 0 Then
                     alRetDirectories.Add(subfolder.FullName)
                     If bFindMultiple = False Then
