@@ -1711,7 +1711,7 @@ Public Class HTTPSession
                                 If oDirEntryInfo.Attributes <> FileAttributes.Directory Then
                                     If oDirEntryInfo.Extension.ToLower = ".xml" Then
                                         saParts = oDirEntryInfo.Name.Split(".")
-                                        colNames.Add(saParts(0))
+                                        colNames.Add(Path.GetFileNameWithoutExtension(oDirEntryInfo.Name))
                                         colValues.Add("/playlists/" & oDirEntryInfo.Name)
                                     End If
                                 End If
@@ -1752,7 +1752,7 @@ Public Class HTTPSession
                     sWikiCode &= "<html>" & vbCrLf
                     sWikiCode &= "<head>" & vbCrLf
                     sWikiCode &= "<script type=""text/javascript"">" & vbCrLf
-                    sWikiCode &= sCallback & "(""" & sHTMLPage & """);" & vbCrLf
+                    sWikiCode &= sCallback & "(""" & sHTMLPage.Replace("""", "\""") & """);" & vbCrLf
                     sWikiCode &= "</script>" & vbCrLf
                     sWikiCode &= "</head>" & vbCrLf
                     sWikiCode &= "<body>" & vbCrLf
