@@ -69,12 +69,12 @@ Public Class Form1
     End Sub
 
     Private Sub tmrLog_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrLog.Tick
-        SyncLock garrLogAddQueue.SyncRoot
-            For Each sLine As String In garrLogAddQueue
-                lstLog.Items.Add(sLine)
-            Next
-            garrLogAddQueue.Clear()
-        End SyncLock
+        ' LogAdd appends from other threads without a lock: take only the lines counted here.
+        Dim iCount As Integer = garrLogAddQueue.Count
+        For iLine As Integer = 0 To iCount - 1
+            lstLog.Items.Add(garrLogAddQueue(iLine))
+        Next
+        garrLogAddQueue.RemoveRange(0, iCount)
         If gbKillThisApplication Then
             Environment.Exit(0)
         End If
