@@ -289,7 +289,7 @@ Public Class WebServer
 
                     Case "streamvideo"
                         ' argument uses following format
-                        ' streamvideo=8F627OPI0003_FLASH-VBR-700Bit-428Kb-320Kb-44100Hz-28.25fps-MONO.flv_320_180_29.97_75
+                        ' streamvideo=8F627OPI0003_FLASH-FLV-VBR-100_320_180_1000 (key_payload_width_height_client bandwidth in kbit/s)
 
                         Dim sTemp2(), sPayload As String
                         Dim sContainerType, sEncoding, sVideoBitRateType As String
