@@ -1892,7 +1892,7 @@ Public Class HTTPSession
                     MSReqFromVLC.ReadWriteTimeout = 30000
 
                     ' Send a request to VLC and  read a reply.
-                    Dim MSRepFromVLC As WebResponse = MSReqFromVLC.GetResponse()
+                    Using MSRepFromVLC As WebResponse = MSReqFromVLC.GetResponse()
 
                     Dim sHTTPHead As String = ""
                     sHTTPHead = "HTTP/1.1 " & sResultCode & vbCrLf
@@ -1917,6 +1917,7 @@ Public Class HTTPSession
                         oSSLStream.Flush()
                         While clientSocket.Connected
                             lNrOfBytesReceived = osVLCStream.Read(b, 0, 1500)
+                            If lNrOfBytesReceived = 0 Then Exit While
                             lTotalSent = lTotalSent + lNrOfBytesReceived
                             oSSLStream.Write(b, 0, lNrOfBytesReceived)
                         End While
@@ -1925,10 +1926,12 @@ Public Class HTTPSession
                         oStream.Flush()
                         While clientSocket.Connected
                             lNrOfBytesReceived = osVLCStream.Read(b, 0, 1500)
+                            If lNrOfBytesReceived = 0 Then Exit While
                             lTotalSent = lTotalSent + lNrOfBytesReceived
                             oStream.Write(b, 0, lNrOfBytesReceived)
                         End While
                     End If
+                    End Using
                 Else
                     Dim sHTTPHead As String
                     Dim lNrOfBytesSent As Long = 0
