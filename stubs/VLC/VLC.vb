@@ -115,7 +115,8 @@ Module VLC
     End Function
 
     Private Sub StartListener(ByVal sHost As String, ByVal sPort As String, ByVal oHandler As Action(Of NetworkStream, String))
-        Dim oListener As New TcpListener(IPAddress.Parse(sHost), Integer.Parse(sPort))
+        ' It listens on this machine's loopback only, whatever host the line names.
+        Dim oListener As New TcpListener(IPAddress.Loopback, Integer.Parse(sPort))
         oListener.Start()
         Dim thrdAccept As New Thread(Sub()
                                          While True
