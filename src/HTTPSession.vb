@@ -91,7 +91,7 @@ Public Class HTTPSession
             oSSLStream = New SslStream(oTCPClient.GetStream, False)
 
             Try
-                oSSLStream.AuthenticateAsServer(SSLCert, False, System.Security.Authentication.SslProtocols.Ssl3, False)
+                oSSLStream.AuthenticateAsServer(SSLCert, False, System.Security.Authentication.SslProtocols.Tls Or System.Security.Authentication.SslProtocols.Tls11 Or System.Security.Authentication.SslProtocols.Tls12, False)
                 oSSLStream.WriteTimeout = 5000
             Catch ex As Exception
             End Try

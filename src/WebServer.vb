@@ -21,6 +21,7 @@ Public Class WebServer
 
     Private tcpListener As System.Net.Sockets.TcpListener
     Private tcpListenerSSL As System.Net.Sockets.TcpListener
+    Private tcpListenerVLCProxy As System.Net.Sockets.TcpListener
 
     Private SSLCert As New X509Certificate2
     Private aMachineInfo As New MachineInformation
@@ -97,6 +98,16 @@ Public Class WebServer
 
             If bCertAdded = True Then
 
+                If oSettings.GetSettings("VLCPROXYPORT") <> "" Then
+                    Try
+                        tcpListenerVLCProxy = New TcpListener(Int32.Parse(oSettings.GetSettings("VLCPROXYPORT")))
+                        tcpListenerVLCProxy.Start()
+                        Dim thrdServerVLCProxy As New Threading.Thread(AddressOf ProcessThreadVLCProxy)
+                        thrdServerVLCProxy.Start()
+                    Catch ex As Exception
+                        LogAdd("Unable to start VLC proxy, is port already in use?")
+                    End Try
+                End If
 
                 If sSSLPortNumber <> "" Then
                     tcpListenerSSL = New TcpListener(Int32.Parse(sSSLPortNumber))
@@ -196,6 +207,20 @@ Public Class WebServer
 
             End Try
 
+        End While
+    End Sub
+
+    Public Sub ProcessThreadVLCProxy()
+        While True
+            Dim theTCPClient As TcpClient = Nothing
+            Try
+                theTCPClient = tcpListenerVLCProxy.AcceptTcpClient
+                Dim oVLCProxySession As New VLCProxySession(theTCPClient, SSLCert)
+                Dim thrdClientSession As New System.Threading.Thread(AddressOf oVLCProxySession.ProcessRequest)
+                thrdClientSession.Start()
+            Catch ex As Exception
+                Try : theTCPClient.Close() : Catch ex2 As Exception : End Try
+            End Try
         End While
     End Sub
 
