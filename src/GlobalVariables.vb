@@ -566,7 +566,7 @@ Module GlobalVariables
             sFilename = arrManifestParts(2)
             If sFilename.ToLower().EndsWith(".bin") Then
                 sFilename = sFilename.Substring(0, sFilename.Length - 4)
-                Dim sBaseDir As String = System.IO.Path.GetFullPath(System.IO.Directory.GetCurrentDirectory()).TrimEnd("\"c) & "\"
+                Dim sBaseDir As String = System.IO.Path.GetFullPath(System.IO.Directory.GetCurrentDirectory()).TrimEnd(System.IO.Path.DirectorySeparatorChar) & System.IO.Path.DirectorySeparatorChar
                 Dim sTargetFile As String = System.IO.Path.GetFullPath(System.IO.Directory.GetCurrentDirectory() & sPath & "\" & sFilename)
                 If Not sTargetFile.StartsWith(sBaseDir, StringComparison.OrdinalIgnoreCase) Then
                     Return False

@@ -65,7 +65,7 @@ Public Class WebServer
                 End Try
 
                 Try
-                    SSLCert.Import(Directory.GetCurrentDirectory() & "\SSLCertificate.cer")
+                    SSLCert = New X509Certificate2(Directory.GetCurrentDirectory() & "\SSLCertificate.cer")
                     x.Add(SSLCert)
                     bCertAdded = True
                 Catch ee As Exception
