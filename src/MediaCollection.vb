@@ -937,7 +937,7 @@ Public Class MediaCollection
                     Kill(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & oMediaItem.Key & "_big.jpg")
                 Catch ex As Exception
                 End Try
-                img.Save(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & oMediaItem.Key & "_big.jpg")
+                img.Save((Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & oMediaItem.Key & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
                 oMediaItem.HasImage = True
             End If
 
@@ -1079,7 +1079,7 @@ Public Class MediaCollection
 
             ' The tag embeds the re-encoded quality-80 JPEG just written, not the original image
             ' file.
-            Dim form As Bitmap = New Bitmap(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & sKey & "_big.jpg")
+            Dim form As Bitmap = New Bitmap((Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & sKey & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
             Dim pict As New ID3PictureFrame(form, PictureTypes.Other, String.Empty, TextEncodingTypes.UTF16)
             id3.ID3v23Tag.Frames.Add(pict)
             id3.Write()
@@ -1150,7 +1150,7 @@ Public Class MediaCollection
                 Dim thumimg As System.Drawing.Image
                 ' The saved file is loaded back and passed on. SaveThumbnail disposes thumimg on
                 ' success, and the temp file can only be deleted after that handle is released.
-                thumimg = System.Drawing.Image.FromFile(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\temp\" & sKey & "_big.jpg")
+                thumimg = System.Drawing.Image.FromFile((Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\temp\" & sKey & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
                 SaveMediaImage(thumimg, oMediaItem, True)
                 Try
                     thumimg.Dispose()
@@ -1195,7 +1195,7 @@ Public Class MediaCollection
                 'Just delete old picture frames until we find the other targets
                 id3.ID3v23Tag.Frames.Remove(FrameTypes.Picture)
 
-                Dim form As Bitmap = New Bitmap(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & sKey & "_big.jpg")
+                Dim form As Bitmap = New Bitmap((Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & sKey & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
                 Dim pict As New ID3PictureFrame(form, PictureTypes.Other, String.Empty, TextEncodingTypes.UTF16)
                 id3.ID3v23Tag.Frames.Add(pict)
                 id3.Write()
@@ -1244,7 +1244,7 @@ Public Class MediaCollection
             Dim eps As New EncoderParameters(1)
             eps.Param(0) = New EncoderParameter(Encoder.Quality, lCompression)
             Dim ici As ImageCodecInfo = Me.GetEncoderInfo("image/jpeg")
-            image.Save(szFileName, ici, eps)
+            image.Save(szFileName.Replace("\"c, Path.DirectorySeparatorChar), ici, eps)
         Catch ex As Exception
         End Try
     End Sub
@@ -1343,7 +1343,7 @@ Public Class MediaCollection
             oEncoderParams.Param(0) = oEncoderParam
 
             'save resized image
-            newImage.Save(sFilespec, ici, oEncoderParams)
+            newImage.Save(sFilespec.Replace("\"c, Path.DirectorySeparatorChar), ici, oEncoderParams)
             newImage.Dispose()
             imgTmp.Dispose()
             Return True

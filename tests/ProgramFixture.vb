@@ -141,6 +141,8 @@ Public Class ProgramFixture
         File.WriteAllBytes(Path.Combine(WorkDir, "media", "Clips", "clip.mp4"), Enumerable.Repeat(CByte(7), 4096).ToArray())
         MakePicture(Path.Combine(WorkDir, "photos", "Holiday", "beach.jpg"), 200, 100, Drawing.Imaging.ImageFormat.Jpeg)
         MakePicture(Path.Combine(WorkDir, "photos", "Family", "garden.png"), 80, 60, Drawing.Imaging.ImageFormat.Png)
+        Directory.CreateDirectory(Path.Combine(WorkDir, "media", "Edit"))
+        WriteMp3(Path.Combine(WorkDir, "media", "Edit", "edit.mp3"), "Edit Me", "", "", "", 0, 0, False)
     End Sub
 
     ''' <summary>
