@@ -15,6 +15,7 @@ Public Class ProgramFixture
     Public Shared WorkDir As String
     Public Shared Port As Integer
     Public Shared SSLPort As Integer
+    Public Shared VLCProxyPort As Integer = FreePort()
     Public Shared MainForm As Form
     Public Shared RepoDir As String
 
@@ -37,6 +38,7 @@ Public Class ProgramFixture
         SSLPort = FreePort()
         File.WriteAllText(Path.Combine(WorkDir, "settings.txt"), String.Join(vbLf, New String() {
             "WEBSERVERPORT:" & Port, "SSLWEBSERVERPORT:" & SSLPort, "WEBSERVERUSER:" & User, "WEBSERVERPASSWORD:" & Password,
+            "VLCPROXYPORT:" & VLCProxyPort,
             "VLCSTREAMINGPORT:" & FreePort(), "VLCDIRECTORY:" & WorkDir, "LIVEVIDEOWIDTH:320", "LIVEVIDEOHEIGHT:240",
             "VIDEOSOURCE:" & Path.Combine(WorkDir, "media", "Clips", "clip.mp4"),
             "MEDIADIRECTORIES:" & Path.Combine(WorkDir, "media"), "PHOTODIRECTORIES:" & Path.Combine(WorkDir, "photos")}) & vbLf)
