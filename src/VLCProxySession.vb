@@ -61,8 +61,8 @@ Public Class VLCProxySession
 
     Do
 
-      ' Only a Receive from the encoder that returns without throwing resets this, even if it
-      ' returns 0 bytes. So 1000 throwing receives in a row end the session.
+      ' Only a Receive from the encoder that returns bytes resets this. So 1000 receives in a row
+      ' that throw or find the encoder closed (0 bytes) end the session.
       lConsecutiveRcvFailures += 1 '' reset the counter below when we 
       '' receive something.  If we get 1000 consecutive timeouts,
       '' assume the socket isn't connected anymore.
@@ -187,7 +187,7 @@ Public Class VLCProxySession
         End If
         Try
           iSentBytes = vlcSocket.Receive(bVLCBuffer, 0, iBufferLen, SocketFlags.None)
-          lConsecutiveRcvFailures = 0
+          If iSentBytes > 0 Then lConsecutiveRcvFailures = 0
         Catch ex As Exception
           'accept timeouts and treat it like "no data"
         End Try
