@@ -1212,7 +1212,7 @@ Public Class HTTPSession
                     Dim saDirs() As String
                     Dim sTemp As String
                     Dim sTemp1 As String
-                    saDirs = Directory.GetDirectories(Directory.GetCurrentDirectory() & "\wwwroot\theme")
+                    saDirs = Directory.GetDirectories(Directory.GetCurrentDirectory() & "\WWWRoot\theme")
                     sTemp1 = ""
                     sReturn &= "<a id=""slideshowlink"" style=""visibility:hidden;"" href="""" rel=""gallery.1"" rev=""fb.noCacheImages=false preloadImages=true doSlideshow:true showItemNumber:true endTask:loop autoResize:true showThis:false"">View as Slideshow</a>" & vbCrLf
                     sReturn = sReturn & "<div style=""height:8px""></div>"
