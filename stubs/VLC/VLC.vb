@@ -117,6 +117,8 @@ Module VLC
     Private Sub StartListener(ByVal sHost As String, ByVal sPort As String, ByVal oHandler As Action(Of NetworkStream, String))
         ' It listens on this machine's loopback only, whatever host the line names.
         Dim oListener As New TcpListener(IPAddress.Loopback, Integer.Parse(sPort))
+        ' As VLC does, so that the next one can take the port while closed connections linger.
+        oListener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
         oListener.Start()
         Dim thrdAccept As New Thread(Sub()
                                          While True
