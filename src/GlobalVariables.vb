@@ -415,7 +415,7 @@ Module GlobalVariables
         Dim iC As Long
         For iC = 0 To aLines.Length - 1
             sText = aLines(iC)
-            If InStr(sText.Trim(), sConfig) = 1 Then
+            If InStr(sText.Trim(), sConfig & " ") = 1 Then
                 sText = sText.Replace(sConfig & " ", "")
                 sRetVal = sText.Trim()
                 Exit For

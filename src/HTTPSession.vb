@@ -1219,7 +1219,7 @@ Public Class HTTPSession
                     Try
                         For lTemp = 0 To saDirs.Length - 1
                             sTemp = saDirs(lTemp)
-                            saParts = sTemp.Split("\")
+                            saParts = sTemp.Split("\"c, Path.DirectorySeparatorChar)
                             sTemp1 = saParts(saParts.Length - 1)
                             sReturn = sReturn & ItemHTMLTheme(httpRequest, sTemp1)
                         Next
@@ -1948,7 +1948,12 @@ Public Class HTTPSession
                         End If
                     End If
 
-                    oFSourceFileStream = New FileStream(sSourceFilename, FileMode.Open, FileAccess.Read, FileShare.Read)
+                    Try
+                        oFSourceFileStream = New FileStream(sSourceFilename, FileMode.Open, FileAccess.Read, FileShare.Read)
+                    Catch ex As Exception
+                        sendHTMLResponse(sRootPath, "error\404.htm", bClientIsOnLocalNetwork, "404 NOT FOUND", sAdditionalHeaders, sArgs, sReferer, sBrowserName, sPlatform, colCookies, sHost, False, 0, 0, bConnectionClose, colHeaders, bHeadrequest)
+                        Exit Sub
+                    End Try
                     oBinaryReader = New BinaryReader(oFSourceFileStream)
                     lNrOfBytesSent = 0
                     Dim abContent() As Byte
@@ -2331,7 +2336,7 @@ Public Class HTTPSession
             If oFileInfo.Exists Then
                 bThumbOK = True
             Else
-                fBig = System.Drawing.Image.FromFile(Directory.GetCurrentDirectory() & "\WWWRoot\theme\" & sThemeName & "\" & sThemeName & "_big.jpg")
+                fBig = System.Drawing.Image.FromFile((Directory.GetCurrentDirectory() & "\WWWRoot\theme\" & sThemeName & "\" & sThemeName & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
                 If oMediaCollection.SaveThumbnail(fBig, Directory.GetCurrentDirectory() & "\WWWRoot\theme\" & sThemeName & "\" & sThemeName & "_small.jpg", 64) Then
                     bThumbOK = True
                 End If
