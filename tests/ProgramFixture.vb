@@ -8,6 +8,7 @@ Imports System.Windows.Forms
 ''' a settings.txt on free ports, small real media, then Form1.Main on its own thread.
 ''' </summary>
 Public Class ProgramFixture
+    Implements IDisposable
     Public Const User As String = "tester"
     Public Const Password As String = "secret"
     Public Const Browser As String = "Mozilla/5.0 (Windows NT 10.0; Win64; x64) Gecko/20100101 Firefox/120.0"
@@ -57,6 +58,14 @@ Public Class ProgramFixture
             If Application.OpenForms.Count > 0 Then MainForm = Application.OpenForms(0)
         End While
         WaitForScan()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.SetCurrentDirectory(Path.GetTempPath())
+        Try
+            Directory.Delete(WorkDir, True)
+        Catch ex As Exception
+        End Try
     End Sub
 
     ''' <summary>

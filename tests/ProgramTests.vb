@@ -119,6 +119,7 @@ Public Class ProgramTests
             Assert.True(oProgram.WaitForExit(10000))
         Finally
             If Not oProgram.HasExited Then oProgram.Kill()
+            Directory.Delete(sDir, True)
         End Try
     End Sub
 End Class
