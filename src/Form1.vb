@@ -9,6 +9,8 @@ Public Class Form1
     Public Shared Sub Main()
         Application.EnableVisualStyles()
         Application.Run(My.Forms.Form1)
+        ' The web server's threads run until the process ends: closing the window ends it.
+        Environment.Exit(0)
     End Sub
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
