@@ -1960,6 +1960,7 @@ Public Class HTTPSession
                     Dim bSeekAvailable As Boolean
 
                     If bRange Then
+                        If lRangeEnd >= oFSourceFileStream.Length Then lRangeEnd = oFSourceFileStream.Length - 1
                         'Seek head request
                         If oFSourceFileStream.CanSeek Then
                             'Reset the original offset
@@ -2006,7 +2007,7 @@ Public Class HTTPSession
                                 oSSLStream.Write(bHTTPHead, 0, bHTTPHead.Length)
                                 If bSeekAvailable Then
                                     While lNrOfBytesSent < (lRangeEnd - lRangeStart + 1) And clientSocket.Connected
-                                        abContent = oBinaryReader.ReadBytes(8000)
+                                        abContent = oBinaryReader.ReadBytes(Math.Min(8000, lRangeEnd - lRangeStart + 1 - lNrOfBytesSent))
                                         lNrOfBytesSent = lNrOfBytesSent + abContent.Length
                                         oSSLStream.Write(abContent, 0, abContent.Length)
                                     End While
@@ -2019,7 +2020,7 @@ Public Class HTTPSession
                             If bHeadrequest = False Then
                                 If bSeekAvailable Then
                                     While lNrOfBytesSent < (lRangeEnd - lRangeStart + 1) And clientSocket.Connected
-                                        abContent = oBinaryReader.ReadBytes(8000)
+                                        abContent = oBinaryReader.ReadBytes(Math.Min(8000, lRangeEnd - lRangeStart + 1 - lNrOfBytesSent))
                                         lNrOfBytesSent = lNrOfBytesSent + abContent.Length
                                         oStream.Write(abContent, 0, abContent.Length)
                                     End While
