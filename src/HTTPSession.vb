@@ -424,7 +424,7 @@ Public Class HTTPSession
                             If colHeaders.Contains("range") Then
                                 saParts = colHeaders.Item("range").ToString.Split("-")
                                 bIsRange = True
-                                lRangeEnd = Val(saParts(1).Trim)
+                                lRangeEnd = If(saParts(1).Trim = "", Long.MaxValue, CLng(Val(saParts(1).Trim)))
                                 saParts = saParts(0).Split("=")
                                 lRangeStart = Val(saParts(1).Trim)
                             End If

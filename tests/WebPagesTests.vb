@@ -202,12 +202,16 @@ Public Class WebPagesTests
     End Sub
 
     <Fact()> _
-    Public Sub RangePastTheFileEndGetsTheBytesToTheEnd()
+    Public Sub RangePastTheFileEndOrOpenGetsTheBytesToTheEnd()
         Dim sSong As String = Path.Combine("media", "Abbey Road", "something.mp3")
         Dim abSong() As Byte = WorkFile(sSong)
         Dim oRange As HttpAnswer = ProgramFixture.Request(Key(sSong) & ".mp3", sExtraHeaders:="Range: bytes=" & (abSong.Length - 10) & "-" & (abSong.Length + 5000) & vbCrLf)
         Assert.Equal(206, oRange.Status)
         Assert.Contains("Content-Range: bytes " & (abSong.Length - 10) & "-" & (abSong.Length - 1) & "/" & abSong.Length, oRange.Headers)
         Assert.Equal(abSong.Skip(abSong.Length - 10).ToArray(), oRange.Body)
+        ' An open end, as browsers ask for media, also runs to the file's end.
+        oRange = ProgramFixture.Request(Key(sSong) & ".mp3", sExtraHeaders:="Range: bytes=100-" & vbCrLf)
+        Assert.Contains("Content-Range: bytes 100-" & (abSong.Length - 1) & "/" & abSong.Length, oRange.Headers)
+        Assert.Equal(abSong.Skip(100).ToArray(), oRange.Body)
     End Sub
 End Class
