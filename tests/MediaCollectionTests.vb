@@ -191,11 +191,7 @@ Public Class MediaCollectionTests
     End Sub
 
     Private Shared Sub WaitFor(ByVal fDone As Func(Of Boolean))
-        Dim dtGiveUp As DateTime = Now.AddSeconds(90)
-        While Not fDone() AndAlso Now < dtGiveUp
-            Thread.Sleep(100)
-        End While
-        Assert.True(fDone())
+        Assert.True(ProgramFixture.WaitFor(fDone, 90))
     End Sub
 
     Private Shared Function ArtWidth(ByVal sKey As String, ByVal sSize As String) As Integer

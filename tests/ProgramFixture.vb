@@ -72,12 +72,21 @@ Public Class ProgramFixture
     ''' Waits until MediaWatcher's pass is over (the new video's frame grab takes about 20 s).
     ''' </summary>
     Public Shared Sub WaitForScan()
-        Dim dtGiveUp As DateTime = Now.AddSeconds(120)
         Thread.Sleep(500)
-        While SpiffCast.GlobalVariables.oMediaCollection.bMediaCollectionBuilding AndAlso Now < dtGiveUp
-            Thread.Sleep(200)
-        End While
+        WaitFor(Function() Not SpiffCast.GlobalVariables.oMediaCollection.bMediaCollectionBuilding, 120)
     End Sub
+
+    ''' <summary>
+    ''' Polls fDone every 100 ms for at most iSeconds; tells whether it came true.
+    ''' </summary>
+    Public Shared Function WaitFor(ByVal fDone As Func(Of Boolean), ByVal iSeconds As Integer) As Boolean
+        Dim dtGiveUp As DateTime = Now.AddSeconds(iSeconds)
+        While Not fDone()
+            If Now > dtGiveUp Then Return False
+            Thread.Sleep(100)
+        End While
+        Return True
+    End Function
 
     Public Shared Function ControlText(ByVal sName As String) As String
         Return CStr(MainForm.Invoke(Function() MainForm.Controls(sName).Text))

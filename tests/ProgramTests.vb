@@ -15,13 +15,7 @@ Public Class ProgramTests
         Assert.StartsWith("Local IP: ", ProgramFixture.ControlText("lblLocalIP"))
 
         ProgramFixture.Request("about.htm")
-        Dim dtGiveUp As DateTime = Now.AddSeconds(5)
-        Dim bLogged As Boolean = False
-        While Not bLogged AndAlso Now < dtGiveUp
-            Thread.Sleep(200)
-            bLogged = CBool(ProgramFixture.MainForm.Invoke(Function() CType(ProgramFixture.MainForm.Controls("lstLog"), ListBox).Items.Cast(Of String).Any(Function(s) s.EndsWith(" GET about.htm"))))
-        End While
-        Assert.True(bLogged)
+        Assert.True(ProgramFixture.WaitFor(Function() CBool(ProgramFixture.MainForm.Invoke(Function() CType(ProgramFixture.MainForm.Controls("lstLog"), ListBox).Items.Cast(Of String).Any(Function(s) s.EndsWith(" GET about.htm")))), 5))
 
         ' A second server on the same port: the window says so and frmMessage tells the user.
         ProgramFixture.MainForm.Invoke(Sub() Call New WebServer().Init(CStr(ProgramFixture.Port), "", "127.0.0.1"))
@@ -80,9 +74,7 @@ Public Class ProgramTests
         thrdWatcher.IsBackground = True
         thrdWatcher.Start()
         Thread.Sleep(500)
-        While oNextStart.bMediaCollectionBuilding
-            Thread.Sleep(100)
-        End While
+        Assert.True(ProgramFixture.WaitFor(Function() Not oNextStart.bMediaCollectionBuilding, 60))
         Assert.Equal("Come Together", oNextStart.GetTitleByKey(sKey))
         Assert.Equal(oMediaCollection.colFoundMedia.Count, oNextStart.colFoundMedia.Count)
     End Sub

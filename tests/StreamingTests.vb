@@ -20,12 +20,7 @@ Public Class StreamingTests
     End Sub
 
     Private Shared Function WaitFor(ByVal fDone As Func(Of Boolean)) As Boolean
-        Dim dtGiveUp As DateTime = Now.AddSeconds(20)
-        While Not fDone()
-            If Now > dtGiveUp Then Return False
-            Thread.Sleep(100)
-        End While
-        Return True
+        Return ProgramFixture.WaitFor(fDone, 20)
     End Function
 
     ' The stand-in's answer on its control port, "" while none listens there.
