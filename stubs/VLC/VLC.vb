@@ -99,10 +99,10 @@ Module VLC
                 Case "ts"
                     sOutputType = "video/MP2T"
             End Select
-            StartListener(oDst.Groups(1).Value, oDst.Groups(2).Value, AddressOf ServeOutput)
+            StartListener(oDst.Groups(2).Value, AddressOf ServeOutput)
         End If
         If sHttpHost <> "" Then
-            StartListener(sHttpHost.Split(":"c)(0), sHttpHost.Split(":"c)(1), AddressOf ServeControl)
+            StartListener(sHttpHost.Split(":"c)(1), AddressOf ServeControl)
         End If
 
         Thread.Sleep(Timeout.Infinite)
@@ -114,7 +114,7 @@ Module VLC
         Return sPath.Replace("\"c, Path.DirectorySeparatorChar)
     End Function
 
-    Private Sub StartListener(ByVal sHost As String, ByVal sPort As String, ByVal oHandler As Action(Of NetworkStream, String))
+    Private Sub StartListener(ByVal sPort As String, ByVal oHandler As Action(Of NetworkStream, String))
         ' It listens on this machine's loopback only, whatever host the line names.
         Dim oListener As New TcpListener(IPAddress.Loopback, Integer.Parse(sPort))
         ' As VLC does, so that the next one can take the port while closed connections linger.
