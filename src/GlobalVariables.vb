@@ -114,7 +114,7 @@ Module GlobalVariables
             aOptions = Split(sXML, "</option>", , CompareMethod.Text)
             For iC = 0 To aOptions.Length - 2
                 Dim aTemp As String() = aOptions(iC).Split(">")
-                Dim aTemp2 As String() = aTemp(0).Split("=")
+                Dim aTemp2 As String() = aTemp(0).Split("=".ToCharArray(), 2)
                 Dim sValue As String = aTemp2(1)
                 sValue = sValue.Trim()
                 sValue = sValue.Substring(1, sValue.Length - 2)
@@ -258,6 +258,7 @@ Module GlobalVariables
                 sSearchResult = sRawURL
                 Dim sHTMLSource As String = oGetHTMLFromURL.GetURL(sSearchResult, 5000, 1, 1000)
 
+                bStartIsOK = False
                 If InStr(sSearchStartParse, sSearchEndParse, CompareMethod.Text) > 0 Then
                     bStartIsOK = True
                 End If

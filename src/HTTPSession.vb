@@ -558,6 +558,7 @@ Public Class HTTPSession
 
                             If bValidBrowser = False Then
                                 sendHTMLResponse(sWortkFileSpec, "unsupportedbrowser.htm", bClientIsLocal, "200 OK", "", sArgs, sReferer, sBrowsername, sPlatform, colCookies, sHost, False, 0, 0, True, colHeaders, bHeadrequest)
+                                Continue For
                             End If
 
                             'add cookies
@@ -870,7 +871,7 @@ Public Class HTTPSession
                     End If
 
                     sHTMLPage = sHTMLPage.Replace("<!--REFERER PLACEHOLDER-->", sRefererHTML)
-                    sHTMLPage = sHTMLPage.Replace("<!--SONGS FILTER PLACEHOLDER-->", sTitle)
+                    sHTMLPage = sHTMLPage.Replace("<!--SONGS FILTER PLACEHOLDER-->", Web.HttpUtility.HtmlEncode(sTitle))
                     sHTMLPage = sHTMLPage.Replace("<!--SONGS PLACEHOLDER-->", sReturn)
 
                 ElseIf InStr(sHTMLPage, "<!--PHOTOS PLACEHOLDER-->", CompareMethod.Binary) > 0 Then
@@ -907,7 +908,7 @@ Public Class HTTPSession
                     For Each oMediaItem In colItems
                         sReturn = sReturn & ItemHTMLPhoto(httpRequest, oMediaItem)
                     Next
-                    sHTMLPage = sHTMLPage.Replace("<!--PHOTO FILTER PLACEHOLDER-->", sTitle)
+                    sHTMLPage = sHTMLPage.Replace("<!--PHOTO FILTER PLACEHOLDER-->", Web.HttpUtility.HtmlEncode(sTitle))
                     sHTMLPage = sHTMLPage.Replace("<!--PHOTOS PLACEHOLDER-->", sReturn)
 
                 ElseIf InStr(sHTMLPage, "<!--VIDEOS PLACEHOLDER-->", CompareMethod.Binary) > 0 Then
@@ -944,7 +945,7 @@ Public Class HTTPSession
                     For Each oMediaItem In colItems
                         sReturn = sReturn & ItemHTMLVideo(httpRequest, oMediaItem)
                     Next
-                    sHTMLPage = sHTMLPage.Replace("<!--VIDEO FILTER PLACEHOLDER-->", sTitle)
+                    sHTMLPage = sHTMLPage.Replace("<!--VIDEO FILTER PLACEHOLDER-->", Web.HttpUtility.HtmlEncode(sTitle))
                     sHTMLPage = sHTMLPage.Replace("<!--VIDEOS PLACEHOLDER-->", sReturn)
 
                 ElseIf InStr(sHTMLPage, "<!--GENRES PLACEHOLDER-->", CompareMethod.Binary) > 0 Then
@@ -1247,7 +1248,7 @@ Public Class HTTPSession
                     End If
                 End If
 
-                Dim abContent() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(sHTMLPage)
+                Dim abContent() As Byte = System.Text.Encoding.UTF8.GetBytes(sHTMLPage)
 
                 'The ContentLength header is mandatory if you intend to turn off the ConnectionClose flag
                 bConnectionClose = True
@@ -1353,7 +1354,7 @@ Public Class HTTPSession
                 End Try
                 sHTMLPage = sHTMLPage.Replace("/*BACKGROUND IMAGE PLACEHOLDER*/", "background_" & sme & ".jpg")
 
-                Dim abContent() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(sHTMLPage)
+                Dim abContent() As Byte = System.Text.Encoding.UTF8.GetBytes(sHTMLPage)
 
                 'The ContentLength header is mandatory if you intend to turn off the ConnectionClose flag
                 bConnectionClose = True
@@ -1746,20 +1747,20 @@ Public Class HTTPSession
 
                 If colArgs.Contains("callback") Then
 
-                    Dim sCallback As String = colArgs.Item("callback")
+                    Dim sCallback As String = RegularExpressions.Regex.Replace(colArgs.Item("callback"), "[^\w$.]", "")
                     Dim sWikiCode As String = ""
                     sWikiCode = ""
                     sWikiCode &= "<html>" & vbCrLf
                     sWikiCode &= "<head>" & vbCrLf
                     sWikiCode &= "<script type=""text/javascript"">" & vbCrLf
-                    sWikiCode &= sCallback & "(""" & sHTMLPage.Replace("""", "\""") & """);" & vbCrLf
+                    sWikiCode &= sCallback & "(""" & Web.HttpUtility.JavaScriptStringEncode(sHTMLPage) & """);" & vbCrLf
                     sWikiCode &= "</script>" & vbCrLf
                     sWikiCode &= "</head>" & vbCrLf
                     sWikiCode &= "<body>" & vbCrLf
                     sWikiCode &= "</body>" & vbCrLf
                     sWikiCode &= "</html>" & vbCrLf
 
-                    Dim abContent() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(sWikiCode)
+                    Dim abContent() As Byte = System.Text.Encoding.UTF8.GetBytes(sWikiCode)
 
                     'The ContentLength header is mandatory if you intend to turn off the ConnectionClose flag
                     bConnectionClose = True
@@ -1794,7 +1795,7 @@ Public Class HTTPSession
                     End If
 
                 Else
-                    Dim abContent() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(sHTMLPage)
+                    Dim abContent() As Byte = System.Text.Encoding.UTF8.GetBytes(sHTMLPage)
 
                     'The ContentLength header is mandatory if you intend to turn off the ConnectionClose flag
                     bConnectionClose = True
@@ -2003,8 +2004,8 @@ Public Class HTTPSession
 
                     If bRange Then
                         If bSSL Then
+                            oSSLStream.Write(bHTTPHead, 0, bHTTPHead.Length)
                             If bHeadrequest = False Then
-                                oSSLStream.Write(bHTTPHead, 0, bHTTPHead.Length)
                                 If bSeekAvailable Then
                                     While lNrOfBytesSent < (lRangeEnd - lRangeStart + 1) And clientSocket.Connected
                                         abContent = oBinaryReader.ReadBytes(Math.Min(8000, lRangeEnd - lRangeStart + 1 - lNrOfBytesSent))
@@ -2106,7 +2107,7 @@ Public Class HTTPSession
         ElseIf httpRequest.ToLower.EndsWith("css") Then
             Return "text/css"
         ElseIf httpRequest.ToLower.EndsWith("htm") Then
-            Return "text/html"
+            Return "text/html; charset=utf-8"
         ElseIf httpRequest.ToLower.EndsWith("txt") Then
             Return "text/plain"
         ElseIf httpRequest.ToLower.EndsWith("gif") Then

@@ -214,8 +214,8 @@ Public Class MachineInformation
             For Each MyAdapter As NetworkAdapter In Me.NetworkAdapters
                 Try
                     If MyAdapter.ConnectionStatus.ToUpper() = "CONNECTED" Then
-                        Dim Pinged As Boolean
-                        Dim PingTimedOut As Boolean
+                        Dim Pinged As Boolean = False
+                        Dim PingTimedOut As Boolean = False
                         Dim GatewayAddress As String
                         GatewayAddress = ""
                         For Each MyNetworkInterface As NetworkInterface In NetworkInterfaces
@@ -307,7 +307,7 @@ Public Class MachineInformation
                     ' Counted before the attribute is built, so an adapter dropped by the Catch
                     ' leaves a gap in the NET numbering.
                     Cnt += 1
-                    Dim BestBandwidth As UInt64
+                    Dim BestBandwidth As UInt64 = 0
                     ' The perf counter's CurrentBandwidth is preferred, and the WMI adapter Speed
                     ' is the fallback.
                     If myAdapter.CurrentBandwidth > 0 Then

@@ -433,7 +433,7 @@ Public Class MediaCollection
                         If colGenres.Contains(sGenre) = False Then
                             colGenres.Add(sGenre)
                         End If
-                    ElseIf sGenreStartsWithFilter = "OTHER" Then
+                    ElseIf sGenreStartsWithFilter = "OTHER" AndAlso sGenre <> "" Then
                         sFirstCharacter = ""
                         sFirstCharacter = harX.Genre.ToUpper.Substring(0, 1)
 
@@ -707,7 +707,7 @@ Public Class MediaCollection
             ' Subfolders already visited keep their results.
             For Each dra In diar1
 
-                If dra.Attributes = FileAttributes.Directory Then
+                If (dra.Attributes And FileAttributes.Directory) = FileAttributes.Directory Then
                     RecursiveFileMediaSearch(dra.FullName, bForceMediaImageRefresh)
                 Else
                     'Determine audio files
@@ -776,7 +776,7 @@ Public Class MediaCollection
 
             For Each dra In diar1
 
-                If dra.Attributes = FileAttributes.Directory Then
+                If (dra.Attributes And FileAttributes.Directory) = FileAttributes.Directory Then
                     RecursiveFilePhotoSearch(dra.FullName, bForceMediaImageRefresh)
                 Else
                     'Determine photo files
@@ -813,6 +813,7 @@ Public Class MediaCollection
                                     hi.HasThumbImage = True
                                 Else
                                     hi.HasThumbImage = False
+                                    imgTemp.Dispose()
                                 End If
                             End If
                         Catch ex As Exception
@@ -1315,6 +1316,7 @@ Public Class MediaCollection
                 g.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
                 g.InterpolationMode = Drawing2D.InterpolationMode.High
                 g.DrawImage(imgTmp, rec1, 0, 0, imgTmp.Width, imgTmp.Height, GraphicsUnit.Pixel)
+                g.Dispose()
             Else
                 'use original image
                 newImage = CType(imgTmp, Bitmap)
@@ -1568,7 +1570,7 @@ Public Class MediaCollection
                     xiter = xNav.Select("/root/position")
                     xiter.MoveNext()
                     If xiter.Current.Name = "position" Then
-                        fPos = CLng(Val(xiter.Current.Value))
+                        fPos = CLng(Val(xiter.Current.Value) * 100)
                     End If
                 Catch ex As Exception
                 End Try

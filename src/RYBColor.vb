@@ -72,7 +72,7 @@ Public Class RYBColor
         'identify scheme
         For Each curScheme In schemeNames
             If schemeName.ToLower = curScheme.ToLower Then
-                usedScheme = schemeName
+                usedScheme = curScheme
             End If
         Next
 
@@ -83,7 +83,7 @@ Public Class RYBColor
         switchPreset(sPreset)
 
         SearchRGB(sMainColorRGBHex)
-        Me.bUseComplement = bUseComplement And schemeName = "analog"
+        Me.bUseComplement = bUseComplement And usedScheme = "analog"
 
         'setspread - the difference between tringle,tetarda and x-color scheme
         sliderVal = dSpread
@@ -316,7 +316,7 @@ Public Class RYBColor
         ' Finds the scanned wheel entries whose own RGB hue brackets H from below (lo, key li) and
         ' above (hi, key hHue), then maps H linearly between their keys. Yellow FFFF00 has RGB hue
         ' 60, which matches entry "120" exactly, so it lands at 120 on this wheel.
-        For i As Integer = 0 To 255 Step 15
+        For i As Integer = 0 To 345 Step 15
             'Farbe mit selbem HSV-Wert(Hue) finden
             res1 = colWheel(CStr(i))
             hsvRes = RGB2HSV(res1(0) / 255, res1(1) / 255, res1(2) / 255)

@@ -112,7 +112,7 @@ Public Class VLCProxySession
 
         If bIsFirstPass = True Then
 
-          clientSocket.ReceiveTimeout = 15
+          clientSocket.ReceiveTimeout = 500
           If bClientBuffer.Length < iBufferLen Then
             Array.Resize(bClientBuffer, iBufferLen)
           End If

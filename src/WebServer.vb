@@ -96,6 +96,8 @@ Public Class WebServer
                 Form1.WebServerStarted(True)
             End If
 
+            thrdProcessArgs.Start()
+
             If bCertAdded = True Then
 
                 If oSettings.GetSettings("VLCPROXYPORT") <> "" Then
@@ -129,8 +131,6 @@ Public Class WebServer
 
             Form1.lblLocalIP.Text = "Local IP: " & iPHostEntry.ToString()
 
-
-            thrdProcessArgs.Start()
 
             Dim sStatus As String = "Web server running at"
             If sPortNumber <> "" Then
@@ -167,6 +167,7 @@ Public Class WebServer
 
         Dim theTCPClient As TcpClient
         While True
+            theTCPClient = Nothing
             Try
                 theTCPClient = tcpListener.AcceptTcpClient
                 httpSession = New HTTPSession(False, theTCPClient, Nothing, sServerIP, sPublicIPAddress)
@@ -190,6 +191,7 @@ Public Class WebServer
     Public Sub ProcessThreadSSL()
         Dim theTCPClient As TcpClient
         While True
+            theTCPClient = Nothing
             Try
                 theTCPClient = tcpListenerSSL.AcceptTcpClient
                 httpSession = New HTTPSession(True, theTCPClient, SSLCert, sServerIP, sPublicIPAddress)
@@ -449,7 +451,7 @@ Public Class WebServer
                                         lABVLC = 24
                                         lABVLCDefault = 25
                                     Case 0 To 49
-                                        Exit Sub
+                                        Exit Try
                                 End Select
 
                                 lcl = 101
@@ -507,7 +509,7 @@ Public Class WebServer
                                         lABVLCDefault = 25
                                         lcl = 25
                                     Case 0 To 49
-                                        Exit Sub
+                                        Exit Try
                                 End Select
                             End If
 

@@ -16,6 +16,7 @@ Public Class MediaCollectionTests
 
     <Fact()> _
     Public Sub ScanReadsTagsArtVideosAndPhotos()
+        ' The video and beach.jpg lie in read-only folders (ProgramFixture.MakeMedia).
         Dim oSong As MediaItem = oMediaCollection.GetMediaItemByKey(ComeKey)
         Assert.Equal({"Come Together", "The Beatles", "Abbey Road", "Rock", "1969", "1"}, {oSong.Title, oSong.Artist, oSong.Album, oSong.Genre, oSong.Year, oSong.TrackNum})
         Assert.Equal(120, ArtWidth(ComeKey, "big"))

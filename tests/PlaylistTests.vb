@@ -57,11 +57,30 @@ Public Class PlaylistTests
         Assert.DoesNotContain("Listed", Xml("playlists.xml"))
     End Sub
 
+    ' The text that a callback= answer's script hands sCallback, as the script reads it.
+    Private Shared Function CallbackText(ByVal sAnswer As String, ByVal sCallback As String) As String
+        Dim oMatch As Match = Regex.Match(sAnswer, "<script type=""text/javascript"">" & vbCrLf & Regex.Escape(sCallback) & "\(""(.*)""\);" & vbCrLf & "</script>")
+        Assert.True(oMatch.Success, sAnswer)
+        Assert.DoesNotContain("<", oMatch.Groups(1).Value)
+        Return Regex.Unescape(oMatch.Groups(1).Value)
+    End Function
+
     <Fact()> _
     Public Sub KeyXmlIsTheSongsOneTrackPlaylistAndCallbackWrapsIt()
         Dim sXspf As String = Xml(Key("something.mp3") & ".xml")
         Assert.Equal("<?xml version=""1.0"" encoding=""UTF-8""?><playlist version=""0"" xmlns=""http://xspf.org/ns/0/""><trackList><track><location>" & Key("something.mp3") & ".mp3</location><creator>The Beatles</creator><album>Abbey Road</album><title>Something</title><meta rel="""">audio</meta></track></trackList></playlist>", sXspf)
-        Assert.Contains("<script type=""text/javascript"">" & vbCrLf & "show(""" & sXspf.Replace("""", "\""") & """);" & vbCrLf & "</script>", Xml(Key("something.mp3") & ".xml?callback=show"))
+        Assert.Equal(sXspf, CallbackText(Xml(Key("something.mp3") & ".xml?callback=show"), "show"))
+
+        ' A title with a backslash reaches the script's function as it is.
+        Dim sList As String = Path.Combine(ProgramFixture.WorkDir, "WWWRoot", "playlists", "Slash.xml")
+        File.WriteAllText(sList, "<playlist><trackList><track><location>K1.mp3</location><title>Either\Or</title></track></trackList></playlist>")
+        Try
+            Dim sTracks As String = Xml("playlisttracks.xml?playlist=Slash")
+            Assert.Equal("<option value='K1'>Either\Or</option>", sTracks)
+            Assert.Equal(sTracks, CallbackText(Xml("playlisttracks.xml?playlist=Slash&callback=player.show"), "player.show"))
+        Finally
+            File.Delete(sList)
+        End Try
     End Sub
 
     <Fact()> _

@@ -163,6 +163,11 @@ Public Class ProgramFixture
         MakePicture(Path.Combine(WorkDir, "photos", "Family", "garden.png"), 80, 60, Drawing.Imaging.ImageFormat.Png)
         Directory.CreateDirectory(Path.Combine(WorkDir, "media", "Edit"))
         WriteMp3(Path.Combine(WorkDir, "media", "Edit", "edit.mp3"), "Edit Me", "", "", "", 0, 0, False)
+        ' The video's folder and a photo album are read-only, as on a share or a disc.
+        For Each sFolder As String In {Path.Combine(WorkDir, "media", "Clips"), Path.Combine(WorkDir, "photos", "Holiday")}
+            Dim oFolder As New DirectoryInfo(sFolder)
+            oFolder.Attributes = oFolder.Attributes Or FileAttributes.ReadOnly
+        Next
     End Sub
 
     ''' <summary>

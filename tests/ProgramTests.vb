@@ -81,10 +81,24 @@ Public Class ProgramTests
 
     <Fact()> _
     Public Sub KillThisApplicationFromTheWebEndsTheProgram()
+        KillFromTheWeb("")
+        ' With the HTTPS port taken, the web server still runs and still carries out its args.
+        Dim oTaken As New Net.Sockets.TcpListener(Net.IPAddress.Any, 0)
+        oTaken.Start()
+        Try
+            KillFromTheWeb("SSLWEBSERVERPORT:" & CType(oTaken.LocalEndpoint, Net.IPEndPoint).Port & vbLf)
+        Finally
+            oTaken.Stop()
+        End Try
+    End Sub
+
+    ' Starts the program in a folder of its own with sMoreSettings, and ends it from the web.
+    Private Shared Sub KillFromTheWeb(ByVal sMoreSettings As String)
         Dim sDir As String = Path.Combine(Path.GetTempPath(), "spiffcast-kill-" & Guid.NewGuid.ToString("N"))
         ProgramFixture.CopyFolder(Path.Combine(ProgramFixture.WorkDir, "WWWRoot"), Path.Combine(sDir, "WWWRoot"))
+        File.Copy(Path.Combine(ProgramFixture.WorkDir, "SSLCertificate.cer"), Path.Combine(sDir, "SSLCertificate.cer"))
         Dim iPort As Integer = ProgramFixture.FreePort()
-        File.WriteAllText(Path.Combine(sDir, "settings.txt"), "WEBSERVERPORT:" & iPort & vbLf & "WEBSERVERUSER:u" & vbLf & "WEBSERVERPASSWORD:p" & vbLf)
+        File.WriteAllText(Path.Combine(sDir, "settings.txt"), "WEBSERVERPORT:" & iPort & vbLf & "WEBSERVERUSER:u" & vbLf & "WEBSERVERPASSWORD:p" & vbLf & sMoreSettings)
         Dim oStart As New ProcessStartInfo("mono", """" & GetType(WebServer).Assembly.Location & """")
         oStart.WorkingDirectory = sDir
         oStart.UseShellExecute = False

@@ -13,13 +13,15 @@ Imports SpiffCast
 Public Class SecureAndUpdateTests
 
     ''' <summary>
-    ''' A TLS connection to 127.0.0.1:iPort that takes the self-signed certificate and sends sRequest.
+    ''' A TLS connection to 127.0.0.1:iPort that takes the self-signed certificate and, iWait ms after
+    ''' the handshake, sends sRequest.
     ''' </summary>
-    Private Shared Function TlsSend(ByVal iPort As Integer, ByVal sRequest As String) As SslStream
+    Private Shared Function TlsSend(ByVal iPort As Integer, ByVal sRequest As String, Optional ByVal iWait As Integer = 0) As SslStream
         Dim oClient As New TcpClient("127.0.0.1", iPort)
         oClient.ReceiveTimeout = 20000
         Dim oTls As New SslStream(oClient.GetStream(), False, Function(o, c, ch, e) True)
         oTls.AuthenticateAsClient("127.0.0.1", Nothing, System.Security.Authentication.SslProtocols.Tls12, False)
+        Thread.Sleep(iWait)
         Dim b() As Byte = Encoding.ASCII.GetBytes(sRequest)
         oTls.Write(b, 0, b.Length)
         Return oTls
@@ -67,7 +69,8 @@ Public Class SecureAndUpdateTests
         thrdEncoder.IsBackground = True
         thrdEncoder.Start()
         Try
-            Using oTls As SslStream = TlsSend(ProgramFixture.VLCProxyPort, "GET /stream.asf HTTP/1.0" & vbCrLf & "Host: media.example:8080" & vbCrLf & "Pragma: xPlayStrm=1" & vbCrLf & vbCrLf)
+            ' The request follows the handshake a moment later, as over a network.
+            Using oTls As SslStream = TlsSend(ProgramFixture.VLCProxyPort, "GET /stream.asf HTTP/1.0" & vbCrLf & "Host: media.example:8080" & vbCrLf & "Pragma: xPlayStrm=1" & vbCrLf & vbCrLf, 200)
                 Dim bGot(bStream.Length - 1) As Byte
                 Dim iGot As Integer = 0
                 While iGot < bGot.Length
@@ -76,6 +79,8 @@ Public Class SecureAndUpdateTests
                     iGot += n
                 End While
                 Assert.Equal(bStream, bGot)
+                ' The encoder closes after its stream: the relay ends and closes the client's end.
+                Assert.Equal(0, oTls.Read(bGot, 0, 1))
             End Using
             Assert.Contains("GET /stream.asf HTTP/1.0" & vbLf & "Host: 127.0.0.1:15697" & vbLf & "Pragma: xPlayStrm=1" & vbLf, sSeen)
         Finally

@@ -112,6 +112,9 @@ Public Class StreamingTests
             Assert.Contains("vb=800,width=640,height=352,vfilter=canvas{width=640,height=360,aspect=16:9},acodec=wma2,ab=128,", sArgs)
             sArgs = Stream("streamvideo=" & Key("clip.mp4") & "_WM-WMV-VBR-100_640_360_600", "vb=350")
             Assert.Contains("vb=350,width=320,height=176,vfilter=canvas{width=320,height=180,aspect=16:9},acodec=wma2,ab=96,", sArgs)
+            ' Too little bandwidth: the stream stops, none starts, and the next arg runs at once.
+            Assert.Equal({"POWER 20DF10EF"}, Press("streamvideo=" & Key("clip.mp4") & "_WM-WMV-VBR-100_640_360_10&button=POWER", "POWER 20DF10EF"))
+            Assert.Empty(Running())
         Finally
             Done()
         End Try
@@ -144,9 +147,18 @@ Public Class StreamingTests
     Public Sub DynamicFlashRelaysTheStreamAndThePlayerFilesNameIt()
         Try
             Stream("streamvideo=live_FLASH-LIVE-VBR-100_320_240_1000", LiveSource())
+            Dim sPort As String = oSettings.GetSettings("VLCSTREAMINGPORT")
+            Dim sAsx As String = ProgramFixture.Request("nowplaying.asx", bAuth:=False).Text
+            Assert.Contains("<TITLE>Live TV</TITLE>", sAsx)
+            Assert.Matches("<REF HREF=""http://\d+\.\d+\.\d+\.\d+:" & sPort & "/"" />", sAsx)
+            Dim sScript As String = ProgramFixture.Request("openplayer_common.js").Text
+            Assert.Contains("var nowplayingtitle = 'Live TV';", sScript)
+            Assert.Contains("var streamhost = '127.0.0.1';", sScript)
+            Assert.Contains("var streamport = '" & sPort & "';", sScript)
+
             Using oClient As New TcpClient("127.0.0.1", ProgramFixture.Port)
                 oClient.ReceiveTimeout = 10000
-                Dim bRequest() As Byte = Text.Encoding.ASCII.GetBytes("GET /dynamicflash.flv HTTP/1.1" & vbCrLf & "User-Agent: " & ProgramFixture.Browser & vbCrLf &
+                Dim bRequest() As Byte = Text.Encoding.ASCII.GetBytes("GET /dynamicflash.flv HTTP/1.1" & vbCrLf & "User-Agent: " & ProgramFixture.Browser & vbCrLf & "Connection: close" & vbCrLf &
                     "Authorization: Basic " & Convert.ToBase64String(Text.Encoding.ASCII.GetBytes(ProgramFixture.User & ":" & ProgramFixture.Password)) & vbCrLf & vbCrLf)
                 oClient.GetStream().Write(bRequest, 0, bRequest.Length)
                 Dim oAll As New MemoryStream
@@ -162,16 +174,12 @@ Public Class StreamingTests
                 Dim bBody() As Byte = oAll.ToArray().Skip(sAll.IndexOf(vbCrLf & vbCrLf) + 4).ToArray()
                 Assert.True(bBody.Length > 1000)
                 Assert.True(Enumerable.Range(1, bBody.Length - 1).All(Function(i) bBody(i) = (bBody(i - 1) + 1) Mod 251))
+                ' The streamer stops: the relay ends and closes the connection.
+                Send("stopstreaming=1")
+                While iRead > 0
+                    iRead = oClient.GetStream().Read(b, 0, b.Length)
+                End While
             End Using
-
-            Dim sPort As String = oSettings.GetSettings("VLCSTREAMINGPORT")
-            Dim sAsx As String = ProgramFixture.Request("nowplaying.asx", bAuth:=False).Text
-            Assert.Contains("<TITLE>Live TV</TITLE>", sAsx)
-            Assert.Matches("<REF HREF=""http://\d+\.\d+\.\d+\.\d+:" & sPort & "/"" />", sAsx)
-            Dim sScript As String = ProgramFixture.Request("openplayer_common.js").Text
-            Assert.Contains("var nowplayingtitle = 'Live TV';", sScript)
-            Assert.Contains("var streamhost = '127.0.0.1';", sScript)
-            Assert.Contains("var streamport = '" & sPort & "';", sScript)
         Finally
             Done()
         End Try
@@ -187,6 +195,11 @@ Public Class StreamingTests
         Assert.Equal("00:00:00", oClip.Duration)
         Assert.Contains("H264", oClip.VideoCodec)
         Assert.Contains("AAC", oClip.AudioCodec)
+        ' VLC tells its position as a fraction: play has reached the seek's place, so the frame is
+        ' taken there at once, without the pause path's 10 s more.
+        Dim oWatch As Stopwatch = Stopwatch.StartNew()
+        Assert.True(oMediaCollection.GetVideoFrame(oClip))
+        Assert.InRange(oWatch.Elapsed.TotalSeconds, 0, 25)
     End Sub
 
     ' Presses buttons in one request, with codes added to remotecodes.txt for the while; returns the

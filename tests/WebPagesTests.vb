@@ -34,7 +34,11 @@ Public Class WebPagesTests
         Assert.Equal({"Old Song"}, Songs("?yearfilter=1959"))
         Assert.Equal({"Something"}, Songs("?titlestartswithfilter=S"))
         Assert.Contains("(Prince)", Page("songs.htm?artistfilter=Prince"))
-        Assert.Contains("Search for 'old'", Page("songs.htm?search=old"))
+        Assert.Contains("Search for &#39;old&#39;", Page("songs.htm?search=old"))
+        ' Filter and search texts are shown as text.
+        Assert.Contains("Search for &#39;R&amp;B&#39;", Page("songs.htm?search=R%26B"))
+        Assert.Contains("(&lt;Unknown&gt;)", Page("songs.htm?artistfilter=%3CUnknown%3E"))
+        Assert.Contains("Photos (&lt;Family&gt;)", Page("photos.htm?albumfilter=%3CFamily%3E"))
         Dim sPage As String = Page("songs.htm?albumfilter=Abbey+Road", "Referer: http://127.0.0.1/albums.htm" & vbCrLf)
         Assert.Contains("<a href=""/albums.htm"">Albums</a>", sPage)
         Assert.Contains("href=""songs.htm?titlestartswithfilter=other""", sPage)
@@ -58,6 +62,8 @@ Public Class WebPagesTests
         Assert.Contains("songs.htm?genrefilter=Funk", sGenres)
         Assert.DoesNotContain("genrefilter=Rock", sGenres)
         Assert.Contains("genres.htm?genrestartswithfilter=J", sGenres)
+        ' Other: the genres outside A-Z; a song without a genre has none to list.
+        Assert.DoesNotContain("songs.htm?genrefilter=", Page("genres.htm?genrestartswithfilter=other"))
     End Sub
 
     <Fact()> _
@@ -122,6 +128,16 @@ Public Class WebPagesTests
         Assert.Contains("href=""/theme/slate/mc_slate.css""", Page("about.htm", sCookie))
         Assert.Contains("href=""/theme/default/mc_default.css""", Page("about.htm"))
         Assert.Contains("url(background_slate.jpg)", Page("theme/slate/mc_slate.css", sCookie))
+    End Sub
+
+    <Fact()> _
+    Public Sub ThemeColoursTakeTheSchemeInAnyCaseAndPurpleKeepsItsPlaceOnTheWheel()
+        ' 990099 is the wheel's entry at 315 degrees, so it comes back as it is.
+        Assert.Equal("#990099", New RYBColor("#990099", "mono", "default", False, 0, False).col(0).sColorHex(0))
+        Dim oLower As New RYBColor("#5A7A9A", "triad", "soft", True, 30 / 360, False)
+        Dim oCapital As New RYBColor("#5A7A9A", "Triad", "soft", True, 30 / 360, False)
+        Assert.Matches("^#[0-9A-F]{6}$", oLower.col(2).sColorHex(0))
+        Assert.Equal(oLower.col(2).sColorHex, oCapital.col(2).sColorHex)
     End Sub
 
     <Fact()> _
