@@ -47,26 +47,26 @@ Public Class WebServer
             Me.sPublicIPAddress = sPublicIPAddress
 
             Dim sHostname As String = Dns.GetHostName()
-            Dim iPHostEntry As IPAddress = Dns.Resolve(sHostname).AddressList(0)
-            sServerIP = iPHostEntry.ToString
+            Dim oServerIPAddress As IPAddress = Dns.Resolve(sHostname).AddressList(0)
+            sServerIP = oServerIPAddress.ToString
 
             If sSSLPortNumber <> "" Then
-                Dim x As X509Store
+                Dim oCertStore As X509Store
                 Try
                     If gbUseLocalMachineCertStore Then
-                        x = New X509Store(StoreName.My, StoreLocation.LocalMachine)
+                        oCertStore = New X509Store(StoreName.My, StoreLocation.LocalMachine)
                     Else
-                        x = New X509Store(StoreName.My, StoreLocation.CurrentUser)
+                        oCertStore = New X509Store(StoreName.My, StoreLocation.CurrentUser)
                     End If
 
-                    x.Open(OpenFlags.ReadWrite)
+                    oCertStore.Open(OpenFlags.ReadWrite)
                 Catch ee As Exception
                     LogAdd("Unable to open certificate store")
                 End Try
 
                 Try
                     SSLCert = New X509Certificate2(Directory.GetCurrentDirectory() & "\SSLCertificate.cer")
-                    x.Add(SSLCert)
+                    oCertStore.Add(SSLCert)
                     bCertAdded = True
                 Catch ee As Exception
                     LogAdd("Unable to import and save SSL Certificate")
@@ -74,7 +74,7 @@ Public Class WebServer
 
                 Try
 
-                    x.Close()
+                    oCertStore.Close()
 
                 Catch ee As Exception
                     LogAdd("Unable to close certificate store")
@@ -129,15 +129,15 @@ Public Class WebServer
                 Form1.SSLWebServerStarted(False)
             End If
 
-            Form1.lblLocalIP.Text = "Local IP: " & iPHostEntry.ToString()
+            Form1.lblLocalIP.Text = "Local IP: " & oServerIPAddress.ToString()
 
 
             Dim sStatus As String = "Web server running at"
             If sPortNumber <> "" Then
                 If sPortNumber = "80" Then
-                    sStatus = sStatus & " http://" & iPHostEntry.ToString
+                    sStatus = sStatus & " http://" & oServerIPAddress.ToString
                 Else
-                    sStatus = sStatus & " http://" & iPHostEntry.ToString & ":" & sPortNumber
+                    sStatus = sStatus & " http://" & oServerIPAddress.ToString & ":" & sPortNumber
                 End If
             End If
 
@@ -146,9 +146,9 @@ Public Class WebServer
                     sStatus = sStatus & " and"
                 End If
                 If sSSLPortNumber = "443" Then
-                    sStatus = sStatus & " https://" & iPHostEntry.ToString
+                    sStatus = sStatus & " https://" & oServerIPAddress.ToString
                 Else
-                    sStatus = sStatus & " https://" & iPHostEntry.ToString & ":" & sSSLPortNumber
+                    sStatus = sStatus & " https://" & oServerIPAddress.ToString & ":" & sSSLPortNumber
                 End If
 
             End If
@@ -233,7 +233,7 @@ Public Class WebServer
 
     Public Sub ProcessArgs()
 
-        Dim bInterrupted As Object = False
+        Dim bInterrupted As Boolean = False
 
         While True
             Try
@@ -286,26 +286,26 @@ Public Class WebServer
 
     Public Sub ProcessSingleArg()
         Try
-            Dim sToolsDirectory As Object
-            Dim sTemp(), sTemp1() As String
+            Dim sToolsDirectory As String
+            Dim saArgs(), saArgParts() As String
             Dim l As Long
 
             sToolsDirectory = Directory.GetCurrentDirectory() & "\Tools\"
             Dim oArg As arg = goCurrentlyProcessingArg
 
-            sTemp = oArg.sArg.Split("&")
+            saArgs = oArg.sArg.Split("&")
 
-            For l = 0 To sTemp.GetUpperBound(0)
+            For l = 0 To saArgs.GetUpperBound(0)
 
-                sTemp1 = sTemp(l).Split("=")
-                Select Case sTemp1(0).ToLower
+                saArgParts = saArgs(l).Split("=")
+                Select Case saArgParts(0).ToLower
 
                     Case "killthisapplication"
                         gbKillThisApplication = True
 
                     Case "button"
                         Try
-                            Dim sButton As String = sTemp1(1)
+                            Dim sButton As String = saArgParts(1)
                             If Not sButton.StartsWith("-") Then
                                 ShellandWait(sToolsDirectory, "uutx", " -fremotecodes.txt " & QuoteArgument(sButton), True)
                             End If
@@ -318,17 +318,16 @@ Public Class WebServer
                         ' argument uses following format
                         ' streamvideo=8F627OPI0003_FLASH-FLV-VBR-100_320_180_1000 (key_payload_width_height_client bandwidth in kbit/s)
 
-                        Dim sTemp2(), sPayload As String
+                        Dim saValueParts(), sPayload As String
                         Dim sContainerType, sEncoding, sVideoBitRateType As String
                         Dim sVLCDirectory, sFilename As String
-                        Dim lMediaWidth, lMediaHeight, lVLCCanvasWidth, lVLCCanvasHeight, lABVLC As Long
-                        Dim lABVLCDefault, lMaxVLC, lFrameRate As Long
-                        Dim lTemp1 As Long
+                        Dim lMediaWidth, lMediaHeight, lVLCCanvasWidth, lVLCCanvasHeight, lAudioBitRate As Long
+                        Dim lVideoBitRate, lMaxVLC, lBandwidth As Long
                         Dim lMediaWidthScaled, lMediaHeightScaled, lMediaAspectX, lMediaAspectY As Long
                         Dim oMediaItem As MediaItem
-                        Dim lcl As Long
+                        Dim lScalePercent As Long
                         Dim sGUID As String
-                        Dim lVideoBitRate As Long
+                        Dim lScaledPixels As Long
                         Dim sVLCArgs As String
                         Dim lCPUMinSpeed As Long
                         Dim sBitRateQuality As String
@@ -347,9 +346,9 @@ Public Class WebServer
                         lMediaWidthScaled = 0
                         lMediaHeightScaled = 0
                         sVLCDirectory = ""
-                        lFrameRate = 0
-                        lABVLCDefault = 700
-                        lABVLC = 96
+                        lBandwidth = 0
+                        lVideoBitRate = 700
+                        lAudioBitRate = 96
                         lMaxVLC = 1600
                         lCPUMinSpeed = 1
 
@@ -357,7 +356,7 @@ Public Class WebServer
                             ' get CPU minimum speed
                             Dim oProcessor As MachineInformation.Processor
                             Dim lCoreCount As Long = 0
-                            Dim lcpu As Long
+                            Dim lCore As Long
 
                             For Each oProcessor In aMachineInfo.CPU.Processors
 
@@ -365,7 +364,7 @@ Public Class WebServer
                                     oProcessor.NumberOfCores = 1
                                 End If
 
-                                For lcpu = 1 To oProcessor.NumberOfCores
+                                For lCore = 1 To oProcessor.NumberOfCores
                                     lMaxVLC = lMaxVLC + oProcessor.MaxClockSpeed
                                     lCoreCount = lCoreCount + 1
                                     If lCoreCount >= 1 Then Exit For
@@ -383,24 +382,24 @@ Public Class WebServer
                         End Try
 
                         Try
-                            sTemp2 = sTemp1(1).Split("_")
-                            sGUID = sTemp2(0)
-                            lMediaWidth = Long.Parse(sTemp2(2).Trim)
-                            lMediaHeight = Long.Parse(sTemp2(3).Trim)
-                            Dim fFrameRate As Single = 0.0
+                            saValueParts = saArgParts(1).Split("_")
+                            sGUID = saValueParts(0)
+                            lMediaWidth = Long.Parse(saValueParts(2).Trim)
+                            lMediaHeight = Long.Parse(saValueParts(3).Trim)
+                            Dim fBandwidth As Single = 0.0
 
-                            fFrameRate = Single.Parse(sTemp2(4).Trim)
-                            lFrameRate = Math.Floor(fFrameRate)
-                            sPayload = sTemp2(1)
-                            sTemp2 = sPayload.Split("-")
+                            fBandwidth = Single.Parse(saValueParts(4).Trim)
+                            lBandwidth = Math.Floor(fBandwidth)
+                            sPayload = saValueParts(1)
+                            saValueParts = sPayload.Split("-")
 
                             ' get container type, encoding and other features from filename
-                            sContainerType = sTemp2(0)
-                            sEncoding = sTemp2(1)
-                            sVideoBitRateType = sTemp2(2)
+                            sContainerType = saValueParts(0)
+                            sEncoding = saValueParts(1)
+                            sVideoBitRateType = saValueParts(2)
 
                             ' get quality parameter from filename
-                            sBitRateQuality = sTemp2(3)
+                            sBitRateQuality = saValueParts(3)
 
                             ' stop any currently running video stream processes
                             StopStreaming()
@@ -419,42 +418,42 @@ Public Class WebServer
                                 sFilename = oMediaItem.Filespec
                             End If
 
-                            lcl = 100
+                            lScalePercent = 100
 
                             If sContainerType.ToUpper = "FLASH" Then
-                                Select Case lFrameRate
+                                Select Case lBandwidth
                                     Case 4000 To 9999999
-                                        lABVLC = 128
-                                        lABVLCDefault = 2500
+                                        lAudioBitRate = 128
+                                        lVideoBitRate = 2500
                                     Case 2000 To 3999
-                                        lABVLC = 128
-                                        lABVLCDefault = 1800
+                                        lAudioBitRate = 128
+                                        lVideoBitRate = 1800
                                     Case 1500 To 1999
-                                        lABVLC = 128
-                                        lABVLCDefault = 1300
+                                        lAudioBitRate = 128
+                                        lVideoBitRate = 1300
                                     Case 1000 To 1499
-                                        lABVLC = 128
-                                        lABVLCDefault = 800
+                                        lAudioBitRate = 128
+                                        lVideoBitRate = 800
                                     Case 700 To 999
-                                        lABVLC = 96
-                                        lABVLCDefault = 550
+                                        lAudioBitRate = 96
+                                        lVideoBitRate = 550
                                     Case 500 To 699
-                                        lABVLC = 96
-                                        lABVLCDefault = 350
+                                        lAudioBitRate = 96
+                                        lVideoBitRate = 350
                                     Case 200 To 499
-                                        lABVLC = 64
-                                        lABVLCDefault = 100
+                                        lAudioBitRate = 64
+                                        lVideoBitRate = 100
                                     Case 100 To 199
-                                        lABVLC = 48
-                                        lABVLCDefault = 50
+                                        lAudioBitRate = 48
+                                        lVideoBitRate = 50
                                     Case 50 To 99
-                                        lABVLC = 24
-                                        lABVLCDefault = 25
+                                        lAudioBitRate = 24
+                                        lVideoBitRate = 25
                                     Case 0 To 49
                                         Exit Try
                                 End Select
 
-                                lcl = 101
+                                lScalePercent = 101
                                 Dim lFlashScaleFactor As Long
 
                                 lFlashScaleFactor = 40
@@ -464,50 +463,50 @@ Public Class WebServer
 
                                 End Try
                                 Do
-                                    lcl = lcl - 1
-                                    lVideoBitRate = (Math.Floor(lMediaWidth * (lcl / 100)) * Math.Floor(lMediaHeight * (lcl / 100)))
-                                Loop Until lVideoBitRate < lMaxVLC * lFlashScaleFactor
+                                    lScalePercent = lScalePercent - 1
+                                    lScaledPixels = (Math.Floor(lMediaWidth * (lScalePercent / 100)) * Math.Floor(lMediaHeight * (lScalePercent / 100)))
+                                Loop Until lScaledPixels < lMaxVLC * lFlashScaleFactor
 
                             Else
-                                lcl = Long.Parse(sBitRateQuality)
+                                lScalePercent = Long.Parse(sBitRateQuality)
 
-                                Select Case lFrameRate
+                                Select Case lBandwidth
                                     Case 4000 To 9999999
-                                        lABVLC = 128
-                                        lABVLCDefault = 2500
-                                        lcl = 100
+                                        lAudioBitRate = 128
+                                        lVideoBitRate = 2500
+                                        lScalePercent = 100
                                     Case 2000 To 3999
-                                        lABVLC = 128
-                                        lABVLCDefault = 1800
-                                        lcl = 100
+                                        lAudioBitRate = 128
+                                        lVideoBitRate = 1800
+                                        lScalePercent = 100
                                     Case 1500 To 1999
-                                        lABVLC = 128
-                                        lABVLCDefault = 1300
-                                        lcl = 100
+                                        lAudioBitRate = 128
+                                        lVideoBitRate = 1300
+                                        lScalePercent = 100
                                     Case 1000 To 1499
-                                        lABVLC = 128
-                                        lABVLCDefault = 800
-                                        lcl = 100
+                                        lAudioBitRate = 128
+                                        lVideoBitRate = 800
+                                        lScalePercent = 100
                                     Case 700 To 999
-                                        lABVLC = 96
-                                        lABVLCDefault = 550
-                                        lcl = 75
+                                        lAudioBitRate = 96
+                                        lVideoBitRate = 550
+                                        lScalePercent = 75
                                     Case 500 To 699
-                                        lABVLC = 96
-                                        lABVLCDefault = 350
-                                        lcl = 50
+                                        lAudioBitRate = 96
+                                        lVideoBitRate = 350
+                                        lScalePercent = 50
                                     Case 200 To 499
-                                        lABVLC = 64
-                                        lABVLCDefault = 100
-                                        lcl = 50
+                                        lAudioBitRate = 64
+                                        lVideoBitRate = 100
+                                        lScalePercent = 50
                                     Case 100 To 199
-                                        lABVLC = 48
-                                        lABVLCDefault = 50
-                                        lcl = 25
+                                        lAudioBitRate = 48
+                                        lVideoBitRate = 50
+                                        lScalePercent = 25
                                     Case 50 To 99
-                                        lABVLC = 24
-                                        lABVLCDefault = 25
-                                        lcl = 25
+                                        lAudioBitRate = 24
+                                        lVideoBitRate = 25
+                                        lScalePercent = 25
                                     Case 0 To 49
                                         Exit Try
                                 End Select
@@ -531,22 +530,20 @@ Public Class WebServer
 
                             lMediaWidthScaled = lMediaWidth
                             lMediaHeightScaled = lMediaHeight
-                            lMediaWidth = Math.Floor(lMediaWidth * (lcl / 100))
+                            lMediaWidth = Math.Floor(lMediaWidth * (lScalePercent / 100))
 
                             If lMediaWidth Mod 2 = 1 Then
                                 lMediaWidth = lMediaWidth - 1
                             End If
 
-                            lMediaHeight = Math.Floor(lMediaHeight * (lcl / 100))
+                            lMediaHeight = Math.Floor(lMediaHeight * (lScalePercent / 100))
 
                             If lMediaHeight Mod 2 = 1 Then
                                 lMediaHeight = lMediaHeight - 1
                             End If
 
-                            lTemp1 = Math.Floor(lMediaWidth / 16)
-                            lMediaWidth = lTemp1 * 16
-                            lTemp1 = Math.Floor(lMediaHeight / 16)
-                            lMediaHeight = lTemp1 * 16
+                            lMediaWidth = Math.Floor(lMediaWidth / 16) * 16
+                            lMediaHeight = Math.Floor(lMediaHeight / 16) * 16
 
                             lMediaAspectX = 16
                             lMediaAspectY = 9
@@ -578,8 +575,8 @@ Public Class WebServer
                             sVLCArgs = sVLCArgs.Replace("<VLC CANVAS WIDTH PLACEHOLDER>", Str(lVLCCanvasWidth).Trim)
                             sVLCArgs = sVLCArgs.Replace("<VLC CANVAS HEIGHT PLACEHOLDER>", Str(lVLCCanvasHeight).Trim)
                             sVLCArgs = sVLCArgs.Replace("<VLC CANVAS ASPECT PLACEHOLDER>", Str(lMediaAspectX).Trim & ":" & Str(lMediaAspectY).Trim)
-                            sVLCArgs = sVLCArgs.Replace("<VLC AB PLACEHOLDER>", lABVLC)
-                            sVLCArgs = sVLCArgs.Replace("<VLC VB PLACEHOLDER>", lABVLCDefault)
+                            sVLCArgs = sVLCArgs.Replace("<VLC AB PLACEHOLDER>", lAudioBitRate)
+                            sVLCArgs = sVLCArgs.Replace("<VLC VB PLACEHOLDER>", lVideoBitRate)
 
                             sVLCArgs = sVLCArgs.Replace("<VIDEO FILE PLACEHOLDER>", sFilename)
                             sVLCDirectory = oSettings.GetSettings("VLCDIRECTORY")
@@ -596,16 +593,16 @@ Public Class WebServer
                     Case "streamaudio"
                         ' argument uses following format
                         ' streamaudio=4F397DA7D2435CAEA4B62B06F7BF8C47_--audio-codec mp4a --acodec mp4a --ab 96 --channels 2 --samplerate 44100"
-                        Dim sTemp2() As String
+                        Dim saValueParts() As String
                         Dim sAudioFileKey As String
                         Dim sVLCArgsFilename As String = ""
                         Dim sAudioFilename As String
                         Dim sVLCDirectory As String
                         Dim sVLCArgs As String
                         Try
-                            sTemp2 = sTemp1(1).Split("_")
-                            sAudioFileKey = sTemp2(0)
-                            sVLCArgsFilename = sTemp2(1)
+                            saValueParts = saArgParts(1).Split("_")
+                            sAudioFileKey = saValueParts(0)
+                            sVLCArgsFilename = saValueParts(1)
 
                             ' stop any currently running audio stream process
                             StopStreaming()
@@ -653,9 +650,9 @@ Public Class WebServer
                         Try
                             Dim oGetHTMLFromURL As GetHTMLFromURL
                             Dim sResponse As String
-                            Dim sPosition As Object
+                            Dim sPosition As String
 
-                            sPosition = sTemp1(1)
+                            sPosition = saArgParts(1)
 
                             oGetHTMLFromURL = New GetHTMLFromURL
                             sResponse = oGetHTMLFromURL.GetURL("http://127.0.0.1:46875/requests/status.xml?command=seek&val=" & sPosition & "%25 ", 5000, 1, 1000)
@@ -676,10 +673,10 @@ Public Class WebServer
                             Dim sParams() As String
                             Dim colTags As ArrayList
                             Dim colTagValues As ArrayList
-                            Dim l2 As Long
-                            Dim oTestMediaItem As MediaItem
+                            Dim lTag As Long
+                            Dim oMediaItem As MediaItem
 
-                            sInfoDecoded = HttpUtility.UrlDecode(sTemp1(1))
+                            sInfoDecoded = HttpUtility.UrlDecode(saArgParts(1))
                             sKey = ""
                             sRawMetadata = ""
                             sParams = Split(sInfoDecoded, "<DELIM>", , CompareMethod.Text)
@@ -699,30 +696,30 @@ Public Class WebServer
                                 sSetYear = ""
                                 sSetComments = ""
 
-                                For l2 = 0 To colTags.Count - 1
-                                    If colTags(l2) = "Title" Then
-                                        sSetTitle = colTagValues(l2)
+                                For lTag = 0 To colTags.Count - 1
+                                    If colTags(lTag) = "Title" Then
+                                        sSetTitle = colTagValues(lTag)
                                     End If
-                                    If colTags(l2) = "Director" Then
-                                        sSetDirector = colTagValues(l2)
+                                    If colTags(lTag) = "Director" Then
+                                        sSetDirector = colTagValues(lTag)
                                     End If
-                                    If colTags(l2) = "Year" Then
-                                        sSetYear = colTagValues(l2)
+                                    If colTags(lTag) = "Year" Then
+                                        sSetYear = colTagValues(lTag)
                                     End If
-                                    If colTags(l2) = "Comments" Then
-                                        sSetComments = colTagValues(l2)
+                                    If colTags(lTag) = "Comments" Then
+                                        sSetComments = colTagValues(lTag)
                                     End If
                                 Next
                                 If sSetTitle <> "" Then
-                                    oTestMediaItem = oMediaCollection.GetMediaItemByKey(sKey)
-                                    oTestMediaItem.Title = sSetTitle
-                                    oTestMediaItem.Director = sSetDirector
-                                    oTestMediaItem.Year = sSetYear
-                                    oTestMediaItem.Comments = sSetComments
+                                    oMediaItem = oMediaCollection.GetMediaItemByKey(sKey)
+                                    oMediaItem.Title = sSetTitle
+                                    oMediaItem.Director = sSetDirector
+                                    oMediaItem.Year = sSetYear
+                                    oMediaItem.Comments = sSetComments
 
-                                    If oTestMediaItem.PendingAlbumArtSource = "URL" Then
-                                        If oTestMediaItem.PendingAlbumArtRawID <> "" Then
-                                            oMediaCollection.SetVideoArtFromURL(sKey, oTestMediaItem.PendingAlbumArtRawID)
+                                    If oMediaItem.PendingAlbumArtSource = "URL" Then
+                                        If oMediaItem.PendingAlbumArtRawID <> "" Then
+                                            oMediaCollection.SetVideoArtFromURL(sKey, oMediaItem.PendingAlbumArtRawID)
                                         End If
                                     End If
                                     oMediaCollection.bCollectionDirty = True
@@ -743,10 +740,10 @@ Public Class WebServer
                             Dim sParams() As String
                             Dim colTags As ArrayList
                             Dim colTagValues As ArrayList
-                            Dim l2 As Long
-                            Dim oTestMediaItem As MediaItem
+                            Dim lTag As Long
+                            Dim oMediaItem As MediaItem
 
-                            sInfoDecoded = HttpUtility.UrlDecode(sTemp1(1))
+                            sInfoDecoded = HttpUtility.UrlDecode(saArgParts(1))
                             sKey = ""
                             sRawMetadata = ""
                             sParams = Split(sInfoDecoded, "<DELIM>", , CompareMethod.Text)
@@ -769,40 +766,40 @@ Public Class WebServer
                                 sSetTrackNumber = ""
                                 sSetTrackCount = ""
                                 sSetComments = ""
-                                For l2 = 0 To colTags.Count - 1
-                                    If colTags(l2) = "Title" Then
-                                        sSetTitle = colTagValues(l2)
+                                For lTag = 0 To colTags.Count - 1
+                                    If colTags(lTag) = "Title" Then
+                                        sSetTitle = colTagValues(lTag)
                                     End If
-                                    If colTags(l2) = "Artist" Then
-                                        sSetArtist = colTagValues(l2)
+                                    If colTags(lTag) = "Artist" Then
+                                        sSetArtist = colTagValues(lTag)
                                     End If
-                                    If colTags(l2) = "Album" Then
-                                        sSetAlbum = colTagValues(l2)
+                                    If colTags(lTag) = "Album" Then
+                                        sSetAlbum = colTagValues(lTag)
                                     End If
-                                    If colTags(l2) = "Genre" Then
-                                        sSetGenre = colTagValues(l2)
+                                    If colTags(lTag) = "Genre" Then
+                                        sSetGenre = colTagValues(lTag)
                                     End If
-                                    If colTags(l2) = "Year" Then
-                                        sSetYear = colTagValues(l2)
+                                    If colTags(lTag) = "Year" Then
+                                        sSetYear = colTagValues(lTag)
                                     End If
-                                    If colTags(l2) = "Track Number" Then
-                                        sSetTrackNumber = colTagValues(l2)
+                                    If colTags(lTag) = "Track Number" Then
+                                        sSetTrackNumber = colTagValues(lTag)
                                     End If
-                                    If colTags(l2) = "Track Count" Then
-                                        sSetTrackCount = colTagValues(l2)
+                                    If colTags(lTag) = "Track Count" Then
+                                        sSetTrackCount = colTagValues(lTag)
                                     End If
-                                    If colTags(l2) = "Comments" Then
-                                        sSetComments = colTagValues(l2)
+                                    If colTags(lTag) = "Comments" Then
+                                        sSetComments = colTagValues(lTag)
                                     End If
                                 Next
 
                                 If sSetTitle <> "" Then
 
-                                    oTestMediaItem = oMediaCollection.GetMediaItemByKey(sKey)
+                                    oMediaItem = oMediaCollection.GetMediaItemByKey(sKey)
 
-                                    If oTestMediaItem.PendingAlbumArtSource = "URL" Then
-                                        If oTestMediaItem.PendingAlbumArtRawID <> "" Then
-                                            oMediaCollection.SetAlbumArtFromURL(sKey, oTestMediaItem.PendingAlbumArtRawID)
+                                    If oMediaItem.PendingAlbumArtSource = "URL" Then
+                                        If oMediaItem.PendingAlbumArtRawID <> "" Then
+                                            oMediaCollection.SetAlbumArtFromURL(sKey, oMediaItem.PendingAlbumArtRawID)
                                         End If
                                     End If
 
@@ -826,7 +823,7 @@ Public Class WebServer
 
                             Dim sInfoArray() As String
 
-                            sInfoArray = Split(HttpUtility.UrlDecode(sTemp1(1)), "<DELIM>", , CompareMethod.Text)
+                            sInfoArray = Split(HttpUtility.UrlDecode(saArgParts(1)), "<DELIM>", , CompareMethod.Text)
                             sKey = sInfoArray(0)
                             sInfoEncoded = sInfoArray(1)
                             sInfoPlain = sInfoArray(2)
@@ -847,7 +844,7 @@ Public Class WebServer
 
                         Try
 
-                            sMediaKey = sTemp1(1)
+                            sMediaKey = saArgParts(1)
 
                             Dim oMediaItem As MediaItem
                             oMediaItem = oMediaCollection.GetMediaItemByKey(sMediaKey)
