@@ -35,18 +35,18 @@ Public Class VLCProxySession
   Public Sub ProcessRequest()
 
     Dim vlcSocket As Socket
-    Dim iReceivedBytes, iSentBytes As Integer
+    Dim iClientBytes, iVLCBytes As Integer
 
     Dim bClientBuffer(0) As Byte : bClientBuffer(0) = 1
     Dim bVLCBuffer(0) As Byte : bVLCBuffer(0) = 1
 
 
-    Dim iBufferLen As Object = 8000
+    Dim iBufferLen As Integer = 8000
     Dim bIsFirstPass As Boolean = True
 
     Dim index As Long
 
-    Dim sEncoding As String = "15697"
+    Dim sEncoderPort As String = "15697"
 
 
     Dim lConsecutiveRcvFailures As Long = 0
@@ -106,7 +106,7 @@ Public Class VLCProxySession
           vlcSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
           ' Val turns the port text into a number, so the encoder is reached on local port 15697.
-          vlcSocket.Connect("127.0.0.1", Val(sEncoding))
+          vlcSocket.Connect("127.0.0.1", Val(sEncoderPort))
 
         End If
 
@@ -120,17 +120,17 @@ Public Class VLCProxySession
           Try
 
             ' The stream's 500 ms ReadTimeout bounds this single request read. On a timeout
-            ' iReceivedBytes stays 0 and nothing is forwarded.
-            iReceivedBytes = oSSLStream.Read(bClientBuffer, 0, iBufferLen)
+            ' iClientBytes stays 0 and nothing is forwarded.
+            iClientBytes = oSSLStream.Read(bClientBuffer, 0, iBufferLen)
 
           Catch ex As Exception
             ' accept timeouts and treat it like "no data".
           End Try
 
-          If iReceivedBytes > 0 Then
+          If iClientBytes > 0 Then
 
 
-            Dim sClientText As String = Encoding.ASCII.GetString(bClientBuffer, 0, iReceivedBytes)
+            Dim sClientText As String = Encoding.ASCII.GetString(bClientBuffer, 0, iClientBytes)
 
 
             '' need to fix the http request to read the vlc encoding port and change the host: port
@@ -146,7 +146,7 @@ Public Class VLCProxySession
                 lines(index) = lines(index).Trim
 
                 If lines(index).StartsWith("Host:") = True Then
-                  request &= "Host: 127.0.0.1:" & sEncoding & vbCrLf
+                  request &= "Host: 127.0.0.1:" & sEncoderPort & vbCrLf
                 Else
                   request &= lines(index) & vbCrLf
                 End If
@@ -155,7 +155,7 @@ Public Class VLCProxySession
 
               bClientBuffer = Encoding.ASCII.GetBytes(request)
               ' ASCII is one byte per character, so the string length equals the byte count.
-              iReceivedBytes = request.Length
+              iClientBytes = request.Length
 
             End If
 
@@ -163,7 +163,7 @@ Public Class VLCProxySession
 
           If bIsFirstPass = True Then
             Try
-              vlcSocket.Send(bClientBuffer, 0, iReceivedBytes, SocketFlags.None)
+              vlcSocket.Send(bClientBuffer, 0, iClientBytes, SocketFlags.None)
             Catch ex As Exception
 
             End Try
@@ -186,20 +186,17 @@ Public Class VLCProxySession
           Array.Resize(bVLCBuffer, iBufferLen)
         End If
         Try
-          iSentBytes = vlcSocket.Receive(bVLCBuffer, 0, iBufferLen, SocketFlags.None)
-          If iSentBytes > 0 Then lConsecutiveRcvFailures = 0
+          iVLCBytes = vlcSocket.Receive(bVLCBuffer, 0, iBufferLen, SocketFlags.None)
+          If iVLCBytes > 0 Then lConsecutiveRcvFailures = 0
         Catch ex As Exception
           'accept timeouts and treat it like "no data"
         End Try
 
 
-        If iSentBytes > 0 Then
-
-          Dim sVLCText As String = Encoding.ASCII.GetString(bVLCBuffer, 0, iSentBytes)
-
+        If iVLCBytes > 0 Then
 
           Try
-            oSSLStream.Write(bVLCBuffer, 0, iSentBytes)
+            oSSLStream.Write(bVLCBuffer, 0, iVLCBytes)
             oSSLStream.Flush()
           Catch ex As Exception
 
