@@ -52,13 +52,13 @@ Module GlobalVariables
 
         Dim oMD5CSP As Security.Cryptography.MD5CryptoServiceProvider
         Dim bHash() As Byte
-        Dim oUTF8 As System.Text.UnicodeEncoding
+        Dim oUnicode As System.Text.UnicodeEncoding
         Dim bInput() As Byte
 
         CreateHash = ""
         Try
-            oUTF8 = New System.Text.UnicodeEncoding
-            bInput = oUTF8.GetBytes(sSource & "ACD74F")
+            oUnicode = New System.Text.UnicodeEncoding
+            bInput = oUnicode.GetBytes(sSource & "ACD74F")
 
             oMD5CSP = New Security.Cryptography.MD5CryptoServiceProvider()
 
@@ -70,7 +70,7 @@ Module GlobalVariables
 
             oMD5CSP.Clear()
             oMD5CSP = Nothing
-            oUTF8 = Nothing
+            oUnicode = Nothing
         Catch ex As Exception
 
         End Try
@@ -219,14 +219,13 @@ Module GlobalVariables
         Dim oSearches As New Settings(System.IO.Directory.GetCurrentDirectory() & "\searches.txt")
         Dim sRawURL As String = ""
         Dim sExcludeIfContains As String = ""
-        Dim sSearchResult As String = ""
         Dim oGetHTMLFromURL As New GetHTMLFromURL
         Dim sSearchStartParse As String = ""
         Dim sSearchEndParse As String = ""
         Dim bStartIsOK As Boolean = False
         Dim sResultsStartWith As String = ""
         Dim sResultsMatchRegex As String = ""
-        Dim sTemp2 As String
+        Dim sCandidate As String
 
         Try
             oSearches.LoadSettings()
@@ -255,96 +254,95 @@ Module GlobalVariables
                     Exit Do
                 End If
 
-                sSearchResult = sRawURL
-                Dim sHTMLSource As String = oGetHTMLFromURL.GetURL(sSearchResult, 5000, 1, 1000)
+                Dim sHTMLSource As String = oGetHTMLFromURL.GetURL(sRawURL, 5000, 1, 1000)
 
                 bStartIsOK = False
                 If InStr(sSearchStartParse, sSearchEndParse, CompareMethod.Text) > 0 Then
                     bStartIsOK = True
                 End If
 
-                Dim aPerformingArr() As String
+                Dim aSections() As String
                 Dim lStartIndex As Long
                 If bStartIsOK = True Then
-                    aPerformingArr = Split(sHTMLSource, sSearchStartParse, , CompareMethod.Text)
+                    aSections = Split(sHTMLSource, sSearchStartParse, , CompareMethod.Text)
                     lStartIndex = 1
                 Else
-                    aPerformingArr = Split(sHTMLSource, sSearchEndParse, , CompareMethod.Text)
+                    aSections = Split(sHTMLSource, sSearchEndParse, , CompareMethod.Text)
                     lStartIndex = 0
                 End If
 
                 Dim iSubItem As Long
-                For iSubItem = lStartIndex To aPerformingArr.Length - 1
-                    Dim aPerformingArr2() As String
+                For iSubItem = lStartIndex To aSections.Length - 1
+                    Dim aSectionParts() As String
                     If bStartIsOK = True Then
-                        aPerformingArr2 = Split(aPerformingArr(iSubItem), sSearchEndParse, , CompareMethod.Text)
+                        aSectionParts = Split(aSections(iSubItem), sSearchEndParse, , CompareMethod.Text)
                     Else
-                        aPerformingArr2 = Split(aPerformingArr(iSubItem), sSearchStartParse, , CompareMethod.Text)
+                        aSectionParts = Split(aSections(iSubItem), sSearchStartParse, , CompareMethod.Text)
                     End If
                     Try
-                        sTemp2 = ""
+                        sCandidate = ""
                         If bStartIsOK = True Then
                             Try
-                                sTemp2 = aPerformingArr2(0)
+                                sCandidate = aSectionParts(0)
                             Catch ex As Exception
 
                             End Try
                         Else
                             If sSearchEndParse = "" Then
                                 Try
-                                    sTemp2 = aPerformingArr2(0)
+                                    sCandidate = aSectionParts(0)
                                 Catch ex As Exception
 
                                 End Try
                             Else
                                 Try
-                                    sTemp2 = aPerformingArr2(1)
+                                    sCandidate = aSectionParts(1)
                                 Catch ex As Exception
 
                                 End Try
                             End If
                         End If
 
-                        sTemp2 = sTemp2.Trim()
+                        sCandidate = sCandidate.Trim()
 
                         If bStartInclusive = True Then
-                            sTemp2 = sSearchStartParse & sTemp2
+                            sCandidate = sSearchStartParse & sCandidate
                         End If
 
                         If bEndInclusive = True Then
-                            sTemp2 = sTemp2 & sSearchEndParse
+                            sCandidate = sCandidate & sSearchEndParse
                         End If
 
-                        Dim vRes As Object = True
+                        Dim bAccepted As Boolean = True
 
                         If sResultsStartWith <> "" Then
-                            Dim lPos As Long = InStr(sTemp2.ToLower, sResultsStartWith.ToLower, CompareMethod.Text)
+                            Dim lPos As Long = InStr(sCandidate.ToLower, sResultsStartWith.ToLower, CompareMethod.Text)
                             If lPos > 0 Then
-                                sTemp2 = sTemp2.Substring(lPos - 1)
+                                sCandidate = sCandidate.Substring(lPos - 1)
                             End If
-                            If Not sTemp2.ToLower.StartsWith(sResultsStartWith.ToLower) Then
-                                vRes = False
+                            If Not sCandidate.ToLower.StartsWith(sResultsStartWith.ToLower) Then
+                                bAccepted = False
                             End If
                         End If
 
                         For Each sPattern As String In aExcludeIfContains
                             sPattern = sPattern.Trim()
                             If Not sPattern = "" Then
-                                If InStr(sTemp2.ToLower, sPattern.ToLower) > 0 Then
-                                    vRes = False
+                                If InStr(sCandidate.ToLower, sPattern.ToLower) > 0 Then
+                                    bAccepted = False
                                 End If
                             End If
                         Next
 
                         If Not sResultsMatchRegex = "" Then
-                            If Not RegexMatch(sTemp2, sResultsMatchRegex) Then
-                                vRes = False
+                            If Not RegexMatch(sCandidate, sResultsMatchRegex) Then
+                                bAccepted = False
                             End If
                         End If
 
-                        If vRes Then
+                        If bAccepted Then
 
-                            arrRetVal.Add(sTemp2)
+                            arrRetVal.Add(sCandidate)
                             bGoodMatchFound = True
                         End If
 
@@ -506,7 +504,6 @@ Module GlobalVariables
         Dim bHash() As Byte
         Dim sFileHash As String = ""
         Dim sPath As String = ""
-        Dim sPath2 As String = ""
         Dim sResult As String = ""
 
         Try
@@ -527,8 +524,7 @@ Module GlobalVariables
                 oMD5CSP = Nothing
                 sPath = oFileInfo.Directory.ToString()
                 sPath = sPath.Replace(System.IO.Directory.GetCurrentDirectory(), "")
-                sPath2 = sPath.Replace("\", "~")
-                sResult = sFileHash & "^" & sPath2 & "^" & oFileInfo.Name & ".bin"
+                sResult = sFileHash & "^" & sPath.Replace("\", "~") & "^" & oFileInfo.Name & ".bin"
             Else
                 CreateManifestFileName = ""
                 Exit Function
@@ -549,19 +545,17 @@ Module GlobalVariables
     End Function
 
     Public Function CreateManifestFile(ByVal sManifestFilespec As String) As Boolean
-        Dim bRegularFile As Boolean = True
+        Dim bRetVal As Boolean = True
         Dim oFileInfo As System.IO.FileInfo
         Dim oFileStream As System.IO.FileStream
         Dim arrManifestParts() As String
         Dim oGetHTMLFromURL As New GetHTMLFromURL
         Dim sFilename As String = ""
         Dim sPath As String = ""
-        Dim sPath2 As String = ""
         Dim bData() As Byte = Nothing
 
         Try
             arrManifestParts = sManifestFilespec.Split("^")
-            sPath2 = arrManifestParts(0)
             sPath = arrManifestParts(1)
             sPath = sPath.Replace("~", "\")
             sFilename = arrManifestParts(2)
@@ -641,10 +635,10 @@ Module GlobalVariables
                 Return False
             End If
         Catch ex As Exception
-            bRegularFile = False
+            bRetVal = False
         End Try
 
-        Return bRegularFile
+        Return bRetVal
     End Function
 
     Public Sub FindDirectoryByName(ByVal path As String, ByVal sSearchString As String, ByVal bFindMultiple As Boolean, ByVal bCheckSubDirectories As Boolean, ByRef alRetDirectories As ArrayList)
