@@ -43,12 +43,9 @@ Public Class MediaCollection
 
         sType = sType.ToUpper()
         With Me
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso harX.Type = sType Then lCount = lCount + 1
-                harX = Nothing
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso oMediaItem.Type = sType Then lCount = lCount + 1
             Next
         End With
         Return lCount
@@ -63,59 +60,56 @@ Public Class MediaCollection
     Public Function GetAlbums(ByVal sType As String, ByVal sAlbumStartsWithFilter As String) As ArrayList
         Dim colTemp As New ArrayList
         Dim colAlbums As New ArrayList
-        Dim colAlbumsFromGenre As New ArrayList
+        Dim colAlbumNames As New ArrayList
 
         sType = sType.ToUpper()
         sAlbumStartsWithFilter = sAlbumStartsWithFilter.ToUpper
 
         Dim sAlbumsKey As String
         With Me
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso harX.Type = sType AndAlso harX.Album <> "" Then
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso oMediaItem.Type = sType AndAlso oMediaItem.Album <> "" Then
                     ' The album is joined with the key so that sorting orders by album first. The
                     ' key is then split back out at index 1 to fetch the item.
-                    sAlbumsKey = harX.Album & "<DELIM>" & harX.Key
+                    sAlbumsKey = oMediaItem.Album & "<DELIM>" & oMediaItem.Key
                     If sAlbumStartsWithFilter = "" Then
                         ' Duplicates are found by exact, case-sensitive album text, so "Abbey
                         ' Road" and "ABBEY ROAD" appear as two entries.
-                        If colAlbumsFromGenre.Contains(harX.Album) = False Then
-                            colAlbumsFromGenre.Add(harX.Album)
+                        If colAlbumNames.Contains(oMediaItem.Album) = False Then
+                            colAlbumNames.Add(oMediaItem.Album)
                             colTemp.Add(sAlbumsKey)
                         End If
                     ElseIf sAlbumStartsWithFilter = "OTHER" Then
                         Dim sFirstCharacter As String = ""
                         ' Album is non-empty here because of the test above, so Substring(0, 1)
                         ' cannot fail.
-                        sFirstCharacter = harX.Album.ToUpper.Substring(0, 1)
+                        sFirstCharacter = oMediaItem.Album.ToUpper.Substring(0, 1)
 
                         If Asc(sFirstCharacter) < 65 Or Asc(sFirstCharacter) > 90 Then
-                            If colAlbumsFromGenre.Contains(harX.Album) = False Then
-                                colAlbumsFromGenre.Add(harX.Album)
+                            If colAlbumNames.Contains(oMediaItem.Album) = False Then
+                                colAlbumNames.Add(oMediaItem.Album)
                                 colTemp.Add(sAlbumsKey)
                             End If
                         End If
                     Else
-                        If harX.Album.ToUpper.StartsWith(sAlbumStartsWithFilter) Then
-                            If colAlbumsFromGenre.Contains(harX.Album) = False Then
-                                colAlbumsFromGenre.Add(harX.Album)
+                        If oMediaItem.Album.ToUpper.StartsWith(sAlbumStartsWithFilter) Then
+                            If colAlbumNames.Contains(oMediaItem.Album) = False Then
+                                colAlbumNames.Add(oMediaItem.Album)
                                 colTemp.Add(sAlbumsKey)
                             End If
                         End If
                     End If
                 End If
-                harX = Nothing
             Next
         End With
 
         colTemp.Sort()
 
-        Dim sTempALbum As String
+        Dim sTempAlbum As String
         Dim sAlbumString() As String
-        For Each sTempALbum In colTemp
-            sAlbumString = Split(sTempALbum, "<DELIM>", , CompareMethod.Text)
+        For Each sTempAlbum In colTemp
+            sAlbumString = Split(sTempAlbum, "<DELIM>", , CompareMethod.Text)
             colAlbums.Add(colFoundMedia.Item(sAlbumString(1)))
         Next
 
@@ -128,44 +122,41 @@ Public Class MediaCollection
     Public Function GetArtists(ByVal sType As String, ByVal sArtistStartsWithFilter As String) As ArrayList
         Dim colTemp As New ArrayList
         Dim colArtists As New ArrayList
-        Dim colArtistsFromGenre As New ArrayList
+        Dim colArtistNames As New ArrayList
 
         sType = sType.ToUpper()
         sArtistStartsWithFilter = sArtistStartsWithFilter.ToUpper
 
         Dim sArtistsKey As String
         With Me
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso harX.Type = sType AndAlso harX.Artist <> "" Then
-                    sArtistsKey = harX.Artist & "<DELIM>" & harX.Key
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso oMediaItem.Type = sType AndAlso oMediaItem.Artist <> "" Then
+                    sArtistsKey = oMediaItem.Artist & "<DELIM>" & oMediaItem.Key
                     If sArtistStartsWithFilter = "" Then
-                        If colArtistsFromGenre.Contains(harX.Artist) = False Then
-                            colArtistsFromGenre.Add(harX.Artist)
+                        If colArtistNames.Contains(oMediaItem.Artist) = False Then
+                            colArtistNames.Add(oMediaItem.Artist)
                             colTemp.Add(sArtistsKey)
                         End If
                     ElseIf sArtistStartsWithFilter = "OTHER" Then
                         Dim sFirstCharacter As String = ""
-                        sFirstCharacter = harX.Artist.ToUpper.Substring(0, 1)
+                        sFirstCharacter = oMediaItem.Artist.ToUpper.Substring(0, 1)
 
                         If Asc(sFirstCharacter) < 65 Or Asc(sFirstCharacter) > 90 Then
-                            If colArtistsFromGenre.Contains(harX.Artist) = False Then
-                                colArtistsFromGenre.Add(harX.Artist)
+                            If colArtistNames.Contains(oMediaItem.Artist) = False Then
+                                colArtistNames.Add(oMediaItem.Artist)
                                 colTemp.Add(sArtistsKey)
                             End If
                         End If
                     Else
-                        If harX.Artist.ToUpper.StartsWith(sArtistStartsWithFilter) Then
-                            If colArtistsFromGenre.Contains(harX.Artist) = False Then
-                                colArtistsFromGenre.Add(harX.Artist)
+                        If oMediaItem.Artist.ToUpper.StartsWith(sArtistStartsWithFilter) Then
+                            If colArtistNames.Contains(oMediaItem.Artist) = False Then
+                                colArtistNames.Add(oMediaItem.Artist)
                                 colTemp.Add(sArtistsKey)
                             End If
                         End If
                     End If
                 End If
-                harX = Nothing
             Next
         End With
 
@@ -187,12 +178,10 @@ Public Class MediaCollection
 
         sType = sType.ToUpper()
         With Me
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso harX.Type = sType Then
-                    sGenre = harX.Genre
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso oMediaItem.Type = sType Then
+                    sGenre = oMediaItem.Genre
                     If sGenre <> "" Then
                         sGenre = sGenre.ToUpper.Substring(0, 1)
                         If colGenres.Contains(sGenre) = False Then
@@ -200,7 +189,6 @@ Public Class MediaCollection
                         End If
                     End If
                 End If
-                harX = Nothing
             Next
         End With
 
@@ -214,12 +202,10 @@ Public Class MediaCollection
 
         sType = sType.ToUpper()
         With Me
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso harX.Type = sType Then
-                    sAlbum = harX.Album
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso oMediaItem.Type = sType Then
+                    sAlbum = oMediaItem.Album
                     If sAlbum <> "" Then
                         sAlbum = sAlbum.ToUpper.Substring(0, 1)
                         If colAlbumStartCharacters.Contains(sAlbum) = False Then
@@ -227,7 +213,6 @@ Public Class MediaCollection
                         End If
                     End If
                 End If
-                harX = Nothing
             Next
         End With
 
@@ -243,16 +228,13 @@ Public Class MediaCollection
 
         sType = sType.ToUpper()
         With Me
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso harX.Type = sType Then
-                    If sAlbum = harX.Album Then
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso oMediaItem.Type = sType Then
+                    If sAlbum = oMediaItem.Album Then
                         lItemCount = lItemCount + 1
                     End If
                 End If
-                harX = Nothing
             Next
         End With
 
@@ -264,14 +246,11 @@ Public Class MediaCollection
 
         sType = sType.ToUpper()
         With Me
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso harX.Type = sType Then
-                    If sArtist = harX.Artist Then lItemCount = lItemCount + 1
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso oMediaItem.Type = sType Then
+                    If sArtist = oMediaItem.Artist Then lItemCount = lItemCount + 1
                 End If
-                harX = Nothing
             Next
         End With
 
@@ -284,18 +263,15 @@ Public Class MediaCollection
 
         sType = sType.ToUpper()
         With Me
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso harX.Type = sType Then
-                    sArtist = harX.Artist
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso oMediaItem.Type = sType Then
+                    sArtist = oMediaItem.Artist
                     If sArtist <> "" Then
                         sArtist = sArtist.ToUpper.Substring(0, 1)
                         If colArtistStartCharacters.Contains(sArtist) = False Then colArtistStartCharacters.Add(sArtist)
                     End If
                 End If
-                harX = Nothing
             Next
         End With
 
@@ -309,18 +285,15 @@ Public Class MediaCollection
 
         sType = sType.ToUpper()
         With Me
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso harX.Type = sType Then
-                    sTitle = harX.Title
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso oMediaItem.Type = sType Then
+                    sTitle = oMediaItem.Title
                     If sTitle <> "" Then
                         sTitle = sTitle.ToUpper.Substring(0, 1)
                         If colTitleStartCharacters.Contains(sTitle) = False Then colTitleStartCharacters.Add(sTitle)
                     End If
                 End If
-                harX = Nothing
             Next
         End With
 
@@ -351,34 +324,32 @@ Public Class MediaCollection
 
         With Me
             Dim sTitleKey As String
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso _
-                    harX.Type = sType AndAlso _
-                    ((sArtistFilter = "") Or (sArtistFilter = harX.Artist)) AndAlso _
-                    ((sGenreFilter = "") Or (sGenreFilter = harX.Genre)) AndAlso _
-                    ((sAlbumFilter = "") Or (sAlbumFilter = harX.Album)) AndAlso _
-                    ((sYearFilter = "") Or (sYearFilter = harX.Year)) AndAlso _
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso _
+                    oMediaItem.Type = sType AndAlso _
+                    ((sArtistFilter = "") Or (sArtistFilter = oMediaItem.Artist)) AndAlso _
+                    ((sGenreFilter = "") Or (sGenreFilter = oMediaItem.Genre)) AndAlso _
+                    ((sAlbumFilter = "") Or (sAlbumFilter = oMediaItem.Album)) AndAlso _
+                    ((sYearFilter = "") Or (sYearFilter = oMediaItem.Year)) AndAlso _
                     ((sSearchFilter = "") Or _
-                     (InStr(" " & harX.Title.ToUpper & " ", sSearchFilter) > 0) Or _
-                     (InStr(" " & harX.Album.ToUpper & " ", sSearchFilter) > 0) Or _
-                     (InStr(" " & harX.Artist.ToUpper & " ", sSearchFilter) > 0) Or _
-                     (InStr(" " & harX.Year.ToUpper & " ", sSearchFilter) > 0) Or _
-                     (InStr(" " & harX.Genre.ToUpper & " ", sSearchFilter) > 0) _
+                     (InStr(" " & oMediaItem.Title.ToUpper & " ", sSearchFilter) > 0) Or _
+                     (InStr(" " & oMediaItem.Album.ToUpper & " ", sSearchFilter) > 0) Or _
+                     (InStr(" " & oMediaItem.Artist.ToUpper & " ", sSearchFilter) > 0) Or _
+                     (InStr(" " & oMediaItem.Year.ToUpper & " ", sSearchFilter) > 0) Or _
+                     (InStr(" " & oMediaItem.Genre.ToUpper & " ", sSearchFilter) > 0) _
                     ) Then
 
                     ' The key is part of the text, so items sharing a title are all kept and
                     ' ordered by key.
-                    sTitleKey = harX.Title & "<DELIM>" & harX.Key
+                    sTitleKey = oMediaItem.Title & "<DELIM>" & oMediaItem.Key
                     If sTitleStartsWithFilter = "" Then
                         If colTitles.Contains(sTitleKey) = False Then
                             colTitles.Add(sTitleKey)
                         End If
                     ElseIf sTitleStartsWithFilter = "OTHER" Then
                         sFirstCharacter = ""
-                        sFirstCharacter = harX.Title.ToUpper.Substring(0, 1)
+                        sFirstCharacter = oMediaItem.Title.ToUpper.Substring(0, 1)
 
                         If Asc(sFirstCharacter) < 65 Or Asc(sFirstCharacter) > 90 Then
                             If colTitles.Contains(sTitleKey) = False Then
@@ -386,14 +357,13 @@ Public Class MediaCollection
                             End If
                         End If
                     Else
-                        If harX.Title.ToUpper.StartsWith(sTitleStartsWithFilter) Then
+                        If oMediaItem.Title.ToUpper.StartsWith(sTitleStartsWithFilter) Then
                             If colTitles.Contains(sTitleKey) = False Then
                                 colTitles.Add(sTitleKey)
                             End If
                         End If
                     End If
                 End If
-                harX = Nothing
             Next
         End With
 
@@ -421,13 +391,11 @@ Public Class MediaCollection
 
         With Me
             Dim sGenre As String
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso harX.Type = sType Then
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso oMediaItem.Type = sType Then
 
-                    sGenre = harX.Genre
+                    sGenre = oMediaItem.Genre
 
                     If sGenreStartsWithFilter = "" Then
                         If colGenres.Contains(sGenre) = False Then
@@ -435,7 +403,7 @@ Public Class MediaCollection
                         End If
                     ElseIf sGenreStartsWithFilter = "OTHER" AndAlso sGenre <> "" Then
                         sFirstCharacter = ""
-                        sFirstCharacter = harX.Genre.ToUpper.Substring(0, 1)
+                        sFirstCharacter = oMediaItem.Genre.ToUpper.Substring(0, 1)
 
                         If Asc(sFirstCharacter) < 65 Or Asc(sFirstCharacter) > 90 Then
                             If colGenres.Contains(sGenre) = False Then
@@ -443,14 +411,13 @@ Public Class MediaCollection
                             End If
                         End If
                     Else
-                        If harX.Genre.ToUpper.StartsWith(sGenreStartsWithFilter) Then
+                        If oMediaItem.Genre.ToUpper.StartsWith(sGenreStartsWithFilter) Then
                             If colGenres.Contains(sGenre) = False Then
                                 colGenres.Add(sGenre)
                             End If
                         End If
                     End If
                 End If
-                harX = Nothing
             Next
         End With
 
@@ -471,20 +438,17 @@ Public Class MediaCollection
         sType = sType.ToUpper()
 
         With Me
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso _
-                    harX.Type = sType AndAlso _
-                    (harX.Year <> "") AndAlso ((sYearFilter = "") Or (sYearFilter = harX.Year)) _
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso _
+                    oMediaItem.Type = sType AndAlso _
+                    (oMediaItem.Year <> "") AndAlso ((sYearFilter = "") Or (sYearFilter = oMediaItem.Year)) _
                     Then
-                    Dim sTitleForSort As String = harX.Year & "<DELIM>" & harX.Title & "<DELIM>" & harX.Key
+                    Dim sTitleForSort As String = oMediaItem.Year & "<DELIM>" & oMediaItem.Title & "<DELIM>" & oMediaItem.Key
                     If colTitlesWithYearSortPlusKeys.Contains(sTitleForSort) = False Then
                         colTitlesWithYearSortPlusKeys.Add(sTitleForSort)
                     End If
                 End If
-                harX = Nothing
             Next
         End With
 
@@ -509,17 +473,14 @@ Public Class MediaCollection
 
         sType = sType.ToUpper()
         With Me
-            Dim har As MediaItem
-            Dim harX As MediaItem
-            For Each har In .colFoundMedia
-                harX = har
-                If harX.ItemAvailable = True AndAlso harX.Type = sType AndAlso harX.Year <> "" Then
-                    sYear = harX.Year
+            Dim oMediaItem As MediaItem
+            For Each oMediaItem In .colFoundMedia
+                If oMediaItem.ItemAvailable = True AndAlso oMediaItem.Type = sType AndAlso oMediaItem.Year <> "" Then
+                    sYear = oMediaItem.Year
                     If colYears.Contains(sYear) = False Then
                         colYears.Add(sYear)
                     End If
                 End If
-                harX = Nothing
             Next
         End With
 
@@ -626,12 +587,12 @@ Public Class MediaCollection
 
             If bInitialLoadSucceeded Then
 
-                Dim har As MediaItem
-                For Each har In Me.colFoundMedia
-                    If har.LastUpdate >= dStartScan Then
-                        har.ItemAvailable = True
+                Dim oMediaItem As MediaItem
+                For Each oMediaItem In Me.colFoundMedia
+                    If oMediaItem.LastUpdate >= dStartScan Then
+                        oMediaItem.ItemAvailable = True
                     Else
-                        har.ItemAvailable = False
+                        oMediaItem.ItemAvailable = False
                     End If
                 Next
 
@@ -639,11 +600,11 @@ Public Class MediaCollection
                 Try
                     Dim dNow As DateTime = Now
                     Dim sDeleteKey As String = ""
-                    For Each har In Me.colFoundMedia
+                    For Each oMediaItem In Me.colFoundMedia
                         ' An item not re-found for 7 days is removed together with its _big and
                         ' _small images.
-                        If har.LastUpdate.AddDays(7) < dNow Then
-                            sDeleteKey = har.Key
+                        If oMediaItem.LastUpdate.AddDays(7) < dNow Then
+                            sDeleteKey = oMediaItem.Key
                             If sDeleteKey <> "" Then
                                 Try
                                     Kill(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & sDeleteKey & "_big.jpg")
@@ -700,23 +661,23 @@ Public Class MediaCollection
         Dim di As New DirectoryInfo(path)
 
         Try
-            Dim diar1 As IO.FileSystemInfo() = di.GetFileSystemInfos
-            Dim dra As IO.FileSystemInfo
+            Dim aEntries As IO.FileSystemInfo() = di.GetFileSystemInfos
+            Dim oEntry As IO.FileSystemInfo
 
             ' One failing entry ends the listing of this folder, including files not yet reached.
             ' Subfolders already visited keep their results.
-            For Each dra In diar1
+            For Each oEntry In aEntries
 
-                If (dra.Attributes And FileAttributes.Directory) = FileAttributes.Directory Then
-                    RecursiveFileMediaSearch(dra.FullName, bForceMediaImageRefresh)
+                If (oEntry.Attributes And FileAttributes.Directory) = FileAttributes.Directory Then
+                    RecursiveFileMediaSearch(oEntry.FullName, bForceMediaImageRefresh)
                 Else
                     'Determine audio files
-                    If colAudioMediaTypes.Contains(dra.Extension.ToLower) Then
+                    If colAudioMediaTypes.Contains(oEntry.Extension.ToLower) Then
                         Me.lScanCounter = Me.lScanCounter + 1
-                        GetID3Tags(dra.FullName, dra.Name, dra.Extension, "AUDIO", bForceMediaImageRefresh)
+                        GetID3Tags(oEntry.FullName, oEntry.Name, oEntry.Extension, "AUDIO", bForceMediaImageRefresh)
                     End If
 
-                    If colVideoMediaTypes.Contains(dra.Extension.ToLower) Then
+                    If colVideoMediaTypes.Contains(oEntry.Extension.ToLower) Then
                         Me.lScanCounter = Me.lScanCounter + 1
                         Dim sArtist As String = ""
                         ' A video takes its album from the containing folder and its title from
@@ -724,37 +685,37 @@ Public Class MediaCollection
                         ' album "Holiday" and title "Clip".
                         Dim sAlbum As String = di.Name
                         Dim sGenre As String = ""
-                        Dim sTitle As String = dra.Name.Substring(0, dra.Name.Length - dra.Extension.Length)
+                        Dim sTitle As String = oEntry.Name.Substring(0, oEntry.Name.Length - oEntry.Extension.Length)
                         Dim sYear As String = ""
 
-                        Dim hi As MediaItem
-                        hi = Add("VIDEO", dra.FullName, dra.Name, dra.Extension)
-                        hi.Title = sTitle
-                        hi.Artist = sArtist
-                        hi.Genre = sGenre
-                        hi.Album = sAlbum
-                        hi.Year = sYear
+                        Dim oMediaItem As MediaItem
+                        oMediaItem = Add("VIDEO", oEntry.FullName, oEntry.Name, oEntry.Extension)
+                        oMediaItem.Title = sTitle
+                        oMediaItem.Artist = sArtist
+                        oMediaItem.Genre = sGenre
+                        oMediaItem.Album = sAlbum
+                        oMediaItem.Year = sYear
 
-                        Dim fiTemp As New FileInfo(dra.FullName)
-                        hi.SizeBytes = GlobalVariables.ConvertBytesToString(CLng(fiTemp.Length))
+                        Dim fiFile As New FileInfo(oEntry.FullName)
+                        oMediaItem.SizeBytes = GlobalVariables.ConvertBytesToString(fiFile.Length)
 
-                        Dim fiTemp1 As New FileInfo(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & hi.Key & "_big.jpg")
-                        If fiTemp1.Exists Then
-                            hi.HasImage = True
+                        Dim fiBigImage As New FileInfo(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & oMediaItem.Key & "_big.jpg")
+                        If fiBigImage.Exists Then
+                            oMediaItem.HasImage = True
                         Else
-                            hi.HasImage = False
+                            oMediaItem.HasImage = False
                         End If
 
                         ' A frame is grabbed only when no thumbnail exists.
                         ' bForceMediaImageRefresh is not used for videos, so once _small.jpg
                         ' exists the frame is never grabbed again.
-                        Dim fiTemp2 As New FileInfo(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & hi.Key & "_small.jpg")
-                        If fiTemp2.Exists Then
-                            hi.HasThumbImage = True
+                        Dim fiSmallImage As New FileInfo(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & oMediaItem.Key & "_small.jpg")
+                        If fiSmallImage.Exists Then
+                            oMediaItem.HasThumbImage = True
                         Else
-                            hi.HasThumbImage = False
+                            oMediaItem.HasThumbImage = False
 
-                            GetVideoFrame(hi)
+                            GetVideoFrame(oMediaItem)
                         End If
                     End If
 
@@ -771,48 +732,48 @@ Public Class MediaCollection
         Dim di As New DirectoryInfo(path)
 
         Try
-            Dim diar1 As IO.FileSystemInfo() = di.GetFileSystemInfos
-            Dim dra As IO.FileSystemInfo
+            Dim aEntries As IO.FileSystemInfo() = di.GetFileSystemInfos
+            Dim oEntry As IO.FileSystemInfo
 
-            For Each dra In diar1
+            For Each oEntry In aEntries
 
-                If (dra.Attributes And FileAttributes.Directory) = FileAttributes.Directory Then
-                    RecursiveFilePhotoSearch(dra.FullName, bForceMediaImageRefresh)
+                If (oEntry.Attributes And FileAttributes.Directory) = FileAttributes.Directory Then
+                    RecursiveFilePhotoSearch(oEntry.FullName, bForceMediaImageRefresh)
                 Else
                     'Determine photo files
-                    If colPhotoTypes.Contains(dra.Extension.ToLower) Then
+                    If colPhotoTypes.Contains(oEntry.Extension.ToLower) Then
                         Me.lScanCounter = Me.lScanCounter + 1
                         Dim sAlbum As String = di.Name
-                        Dim sTitle As String = dra.Name.Substring(0, dra.Name.Length - dra.Extension.Length)
+                        Dim sTitle As String = oEntry.Name.Substring(0, oEntry.Name.Length - oEntry.Extension.Length)
 
-                        Dim hi As MediaItem
-                        hi = Add("PHOTO", dra.FullName, dra.Name, dra.Extension)
-                        hi.Title = sTitle
-                        hi.Album = sAlbum
+                        Dim oMediaItem As MediaItem
+                        oMediaItem = Add("PHOTO", oEntry.FullName, oEntry.Name, oEntry.Extension)
+                        oMediaItem.Title = sTitle
+                        oMediaItem.Album = sAlbum
 
-                        Dim fiTemp As New FileInfo(dra.FullName)
-                        hi.SizeBytes = GlobalVariables.ConvertBytesToString(CLng(fiTemp.Length))
+                        Dim fiFile As New FileInfo(oEntry.FullName)
+                        oMediaItem.SizeBytes = GlobalVariables.ConvertBytesToString(fiFile.Length)
 
                         Try
-                            Dim fiTemp2 As New FileInfo(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & hi.Key & "_small.jpg")
+                            Dim fiSmallImage As New FileInfo(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & oMediaItem.Key & "_small.jpg")
                             ' A forced refresh regenerates every photo thumbnail at 64 px wide.
                             ' Dimensions are recorded only when a thumbnail is generated.
-                            If fiTemp2.Exists And Not bForceMediaImageRefresh Then
-                                hi.HasThumbImage = True
+                            If fiSmallImage.Exists And Not bForceMediaImageRefresh Then
+                                oMediaItem.HasThumbImage = True
                             Else
-                                hi.HasThumbImage = False
+                                oMediaItem.HasThumbImage = False
 
                                 'Generate thumbnail and dimensions
                                 Try
-                                    Kill(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & hi.Key & "_small.jpg")
+                                    Kill(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & oMediaItem.Key & "_small.jpg")
                                 Catch ex As Exception
                                 End Try
-                                Dim imgTemp As System.Drawing.Image = System.Drawing.Image.FromFile(dra.FullName)
-                                hi.Dimensions = imgTemp.Width & "x" & imgTemp.Height
-                                If SaveThumbnail(imgTemp, Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & hi.Key & "_small.jpg", 64) Then
-                                    hi.HasThumbImage = True
+                                Dim imgTemp As System.Drawing.Image = System.Drawing.Image.FromFile(oEntry.FullName)
+                                oMediaItem.Dimensions = imgTemp.Width & "x" & imgTemp.Height
+                                If SaveThumbnail(imgTemp, Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & oMediaItem.Key & "_small.jpg", 64) Then
+                                    oMediaItem.HasThumbImage = True
                                 Else
-                                    hi.HasThumbImage = False
+                                    oMediaItem.HasThumbImage = False
                                     imgTemp.Dispose()
                                 End If
                             End If
@@ -845,11 +806,11 @@ Public Class MediaCollection
         Dim oID3 As New UltraID3
         Try
             oID3.Read(sFilespec)
-            Dim metaExcIn() As ID3MetaDataException = oID3.GetExceptions(ID3ExceptionLevels.Error)
-            Dim metaExcWarn() As ID3MetaDataException = oID3.GetExceptions(ID3ExceptionLevels.Warning)
-            If metaExcIn.Length Then
+            Dim metaExcErrors() As ID3MetaDataException = oID3.GetExceptions(ID3ExceptionLevels.Error)
+            Dim metaExcWarnings() As ID3MetaDataException = oID3.GetExceptions(ID3ExceptionLevels.Warning)
+            If metaExcErrors.Length Then
             End If
-            If metaExcWarn.Length Then
+            If metaExcWarnings.Length Then
             End If
 
             With oID3.ID3v23Tag
@@ -893,27 +854,26 @@ Public Class MediaCollection
         Catch ex As Exception
         End Try
 
-        Dim hi As MediaItem
-        hi = Add(sType, sFilespec, sFileName, sExtension)
-        hi.Title = sTitle
-        hi.Artist = sArtist
-        hi.Genre = sGenre
-        hi.Album = sAlbum
-        hi.Year = sYear
-        hi.TrackNum = sTrackNum
-        hi.TrackCount = sTrackCount
-        hi.Comments = sComments
+        Dim oMediaItem As MediaItem
+        oMediaItem = Add(sType, sFilespec, sFileName, sExtension)
+        oMediaItem.Title = sTitle
+        oMediaItem.Artist = sArtist
+        oMediaItem.Genre = sGenre
+        oMediaItem.Album = sAlbum
+        oMediaItem.Year = sYear
+        oMediaItem.TrackNum = sTrackNum
+        oMediaItem.TrackCount = sTrackCount
+        oMediaItem.Comments = sComments
 
         'Do we want to refresh the embedded album art?
         Try
             ' Only the first embedded picture is used for the item's art.
-            Dim altFrames As ID3FrameCollection = oID3.ID3v23Tag.Frames.GetFrames(MultipleInstanceFrameTypes.Picture)
-            If altFrames.Count > 0 Then
-                Dim iIndex As Integer = 0
-                Dim id3pf As ID3PictureFrame = CType(altFrames(iIndex), ID3PictureFrame)
+            Dim colPictureFrames As ID3FrameCollection = oID3.ID3v23Tag.Frames.GetFrames(MultipleInstanceFrameTypes.Picture)
+            If colPictureFrames.Count > 0 Then
+                Dim id3pf As ID3PictureFrame = CType(colPictureFrames(0), ID3PictureFrame)
                 With id3pf
                     If id3pf.Picture Is Nothing = False Then
-                        SaveMediaImage(id3pf.Picture, hi, bForceMediaImageRefresh)
+                        SaveMediaImage(id3pf.Picture, oMediaItem, bForceMediaImageRefresh)
                     End If
                 End With
             End If
@@ -929,8 +889,8 @@ Public Class MediaCollection
     ''' </summary>
     Public Sub SaveMediaImage(ByVal img As System.Drawing.Image, ByRef oMediaItem As MediaItem, ByVal bForceMediaImageRefresh As Boolean)
         Try
-            Dim fiTemp1 As New FileInfo(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & oMediaItem.Key & "_big.jpg")
-            If fiTemp1.Exists And Not bForceMediaImageRefresh Then
+            Dim fiBigImage As New FileInfo(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & oMediaItem.Key & "_big.jpg")
+            If fiBigImage.Exists And Not bForceMediaImageRefresh Then
                 oMediaItem.HasImage = True
             Else
                 oMediaItem.HasImage = False
@@ -943,8 +903,8 @@ Public Class MediaCollection
             End If
 
             Try
-                Dim fiTemp2 As New FileInfo(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & oMediaItem.Key & "_small.jpg")
-                If fiTemp2.Exists And Not bForceMediaImageRefresh Then
+                Dim fiSmallImage As New FileInfo(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & oMediaItem.Key & "_small.jpg")
+                If fiSmallImage.Exists And Not bForceMediaImageRefresh Then
                     oMediaItem.HasThumbImage = True
                 Else
                     oMediaItem.HasThumbImage = False
@@ -993,10 +953,9 @@ Public Class MediaCollection
             End With
 
             Try
-                Dim altFrames As ID3FrameCollection = oID3v2.ID3v23Tag.Frames.GetFrames(MultipleInstanceFrameTypes.Picture)
-                If altFrames.Count > 0 Then
-                    Dim iIndex As Integer = 0
-                    oFrame = CType(altFrames(iIndex), ID3PictureFrame)
+                Dim colPictureFrames As ID3FrameCollection = oID3v2.ID3v23Tag.Frames.GetFrames(MultipleInstanceFrameTypes.Picture)
+                If colPictureFrames.Count > 0 Then
+                    oFrame = CType(colPictureFrames(0), ID3PictureFrame)
                 End If
             Catch ex As Exception
             End Try
@@ -1080,16 +1039,16 @@ Public Class MediaCollection
 
             ' The tag embeds the re-encoded quality-80 JPEG just written, not the original image
             ' file.
-            Dim form As Bitmap = New Bitmap((Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & sKey & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
-            Dim pict As New ID3PictureFrame(form, PictureTypes.Other, String.Empty, TextEncodingTypes.UTF16)
+            Dim oBitmap As Bitmap = New Bitmap((Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & sKey & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
+            Dim pict As New ID3PictureFrame(oBitmap, PictureTypes.Other, String.Empty, TextEncodingTypes.UTF16)
             id3.ID3v23Tag.Frames.Add(pict)
             id3.Write()
 
             Try
                 ' The Bitmap keeps _big.jpg locked, so it must be disposed before the Kill below.
                 ' Disposing oImg likewise releases sImageFilespec.
-                form.Dispose()
-                form = Nothing
+                oBitmap.Dispose()
+                oBitmap = Nothing
                 oImg.Dispose()
                 oImg = Nothing
                 pict = Nothing
@@ -1136,9 +1095,9 @@ Public Class MediaCollection
         Try
             Dim oMediaItem As MediaItem = Me.GetMediaItemByKey(sKey)
 
-            Dim ghu As New GetHTMLFromURL
+            Dim oGetHTMLFromURL As New GetHTMLFromURL
             Dim oImg As System.Drawing.Image = Nothing
-            If ghu.GetJPEGURL(sURL, 5000, 2, 1000, oImg) Then
+            If oGetHTMLFromURL.GetJPEGURL(sURL, 5000, 2, 1000, oImg) Then
                 Try
                     Kill(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\temp\" & sKey & "_big.jpg")
                 Catch ex As Exception
@@ -1148,14 +1107,14 @@ Public Class MediaCollection
                 ' its own result.
                 oMediaItem.HasImage = True
 
-                Dim thumimg As System.Drawing.Image
-                ' The saved file is loaded back and passed on. SaveThumbnail disposes thumimg on
+                Dim imgThumbnail As System.Drawing.Image
+                ' The saved file is loaded back and passed on. SaveThumbnail disposes imgThumbnail on
                 ' success, and the temp file can only be deleted after that handle is released.
-                thumimg = System.Drawing.Image.FromFile((Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\temp\" & sKey & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
-                SaveMediaImage(thumimg, oMediaItem, True)
+                imgThumbnail = System.Drawing.Image.FromFile((Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\temp\" & sKey & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
+                SaveMediaImage(imgThumbnail, oMediaItem, True)
                 Try
-                    thumimg.Dispose()
-                    thumimg = Nothing
+                    imgThumbnail.Dispose()
+                    imgThumbnail = Nothing
                     oImg.Dispose()
                     oImg = Nothing
                     Kill(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\temp\" & sKey & "_big.jpg")
@@ -1182,11 +1141,11 @@ Public Class MediaCollection
         Dim id3 As New UltraID3
 
         Try
-            Dim ghu As New GetHTMLFromURL
+            Dim oGetHTMLFromURL As New GetHTMLFromURL
             Dim oImg As System.Drawing.Image = Nothing
             ' The numeric arguments are passed as given to GetJPEGURL. On a False result nothing
             ' is changed.
-            If ghu.GetJPEGURL(sURL, 5000, 2, 1000, oImg) Then
+            If oGetHTMLFromURL.GetJPEGURL(sURL, 5000, 2, 1000, oImg) Then
                 Try
                     Kill(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & sKey & "_big.jpg")
                 Catch ex As Exception
@@ -1196,14 +1155,14 @@ Public Class MediaCollection
                 'Just delete old picture frames until we find the other targets
                 id3.ID3v23Tag.Frames.Remove(FrameTypes.Picture)
 
-                Dim form As Bitmap = New Bitmap((Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & sKey & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
-                Dim pict As New ID3PictureFrame(form, PictureTypes.Other, String.Empty, TextEncodingTypes.UTF16)
+                Dim oBitmap As Bitmap = New Bitmap((Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\" & sKey & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
+                Dim pict As New ID3PictureFrame(oBitmap, PictureTypes.Other, String.Empty, TextEncodingTypes.UTF16)
                 id3.ID3v23Tag.Frames.Add(pict)
                 id3.Write()
 
                 Try
-                    form.Dispose()
-                    form = Nothing
+                    oBitmap.Dispose()
+                    oBitmap = Nothing
                     oImg.Dispose()
                     oImg = Nothing
                     pict = Nothing
@@ -1361,10 +1320,10 @@ Public Class MediaCollection
     ''' saved.
     ''' </summary>
     Public Function GetVideoFrame(ByRef oMediaItem As MediaItem) As Boolean
-        Dim m_length As Long
+        Dim lLength As Long
         Dim bMediaItemImageSaved As Boolean = False
         ' This is a seek target in percent of the video, not a time.
-        Dim currentPos As Long = 3 'Default value initialization
+        Dim lSeekPercent As Long = 3 'Default value initialization
 
         Try
             Dim sVLCDirectory As String = GlobalVariables.oSettings.GetSettings("VLCDIRECTORY")
@@ -1375,9 +1334,9 @@ Public Class MediaCollection
             sConvertArgs = sConvertArgs.Replace("<VIDEO FILE PLACEHOLDER>", oMediaItem.Filespec)
             sConvertArgs = sConvertArgs.Replace("<MEDIA IMAGES DIRECTORY>", Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\temp\")
             sConvertArgs = sConvertArgs.Replace("<VIDSNAP PREFIX PLACEHOLDER>", "vidsnap_" & sVidSnapShotExpectedFileStart & "_")
-            Dim hProcess As Process = GlobalVariables.Shell(sVLCDirectory, "VLC", " " & sConvertArgs, False, False, True)
+            Dim oProcess As Process = GlobalVariables.Shell(sVLCDirectory, "VLC", " " & sConvertArgs, False, False, True)
 
-            Dim oGHTFU As New GetHTMLFromURL
+            Dim oGetHTMLFromURL As New GetHTMLFromURL
             ' The first status request comes 3 s after VLC is started.
             Thread.Sleep(3000)
             Dim sResponse As String = ""
@@ -1404,7 +1363,7 @@ Public Class MediaCollection
             'then http://localhost:8080/requests/status.xml will be available
 
             sResponse = ""
-            sResponse = oGHTFU.GetURL("http://127.0.0.1:54758/requests/status.xml", 5000, 1, 1000)
+            sResponse = oGetHTMLFromURL.GetURL("http://127.0.0.1:54758/requests/status.xml", 5000, 1, 1000)
 
             Try
                 Dim xd As New XPath.XPathDocument(New StringReader(sResponse))
@@ -1531,16 +1490,16 @@ Public Class MediaCollection
                 '<length>180020</length>
                 Try
 
-                    ' m_length starts at 1000 so that a missing or non-positive length keeps the
+                    ' lLength starts at 1000 so that a missing or non-positive length keeps the
                     ' 3% seek. If the status XML cannot be parsed at all, this line is never
-                    ' reached, m_length stays 0, and the 30% seek is used.
-                    m_length = 1000
+                    ' reached, lLength stays 0, and the 30% seek is used.
+                    lLength = 1000
                     xiter = xNav.Select("/root/length")
                     xiter.MoveNext()
                     If xiter.Current.Name = "length" Then
-                        m_length = CLng(Val(xiter.Current.Value))
+                        lLength = CLng(Val(xiter.Current.Value))
                     End If
-                    If m_length <= 0 Then m_length = 1000
+                    If lLength <= 0 Then lLength = 1000
                 Catch ex As Exception
                 End Try
             Catch ex As Exception
@@ -1549,18 +1508,18 @@ Public Class MediaCollection
             Thread.Sleep(3000)
 
             'New code to handle sub-1m video snapshot problem
-            If m_length < 300 Then
-                currentPos = 30
+            If lLength < 300 Then
+                lSeekPercent = 30
             End If
 
             ' %25 is the URL-encoded percent sign, so val=3%25 asks VLC to seek to 3%.
-            sResponse = oGHTFU.GetURL("http://127.0.0.1:54758/requests/status.xml?command=seek&val=" & currentPos & "%25 ", 5000, 1, 1000)
+            sResponse = oGetHTMLFromURL.GetURL("http://127.0.0.1:54758/requests/status.xml?command=seek&val=" & lSeekPercent & "%25 ", 5000, 1, 1000)
             Thread.Sleep(3000)
 
             sResponse = ""
-            sResponse = oGHTFU.GetURL("http://127.0.0.1:54758/requests/status.xml", 5000, 1, 1000)
+            sResponse = oGetHTMLFromURL.GetURL("http://127.0.0.1:54758/requests/status.xml", 5000, 1, 1000)
 
-            Dim fPos As Long = 0
+            Dim lPosition As Long = 0
             Try
                 Dim xd As New XPath.XPathDocument(New StringReader(sResponse))
                 Dim xNav As XPath.XPathNavigator = xd.CreateNavigator
@@ -1570,7 +1529,7 @@ Public Class MediaCollection
                     xiter = xNav.Select("/root/position")
                     xiter.MoveNext()
                     If xiter.Current.Name = "position" Then
-                        fPos = CLng(Val(xiter.Current.Value) * 100)
+                        lPosition = CLng(Val(xiter.Current.Value) * 100)
                     End If
                 Catch ex As Exception
                 End Try
@@ -1578,7 +1537,7 @@ Public Class MediaCollection
             End Try
 
             'Get bitrate and snarfle snapshot, then turn off video
-            If fPos >= currentPos - 1 Then
+            If lPosition >= lSeekPercent - 1 Then
                 Try
                     Dim xd As New XPath.XPathDocument(New StringReader(sResponse))
                     Dim xNav As XPath.XPathNavigator = xd.CreateNavigator
@@ -1621,7 +1580,7 @@ Public Class MediaCollection
 
                 '<root><snapshot>/cygdrive/c/videolan/vidsnap_2005-05-15_00-10-20.png</snapshot></root>
 
-                sResponse = oGHTFU.GetURL("http://127.0.0.1:54758/requests/status.xml?command=snapshot ", 5000, 1, 1000)
+                sResponse = oGetHTMLFromURL.GetURL("http://127.0.0.1:54758/requests/status.xml?command=snapshot ", 5000, 1, 1000)
                 ' The 10 s wait gives VLC time to write the snapshot before the process is killed
                 ' and the folder is read.
                 Thread.Sleep(10000)
@@ -1636,7 +1595,7 @@ Public Class MediaCollection
                 '</root>
 
                 'Pause whatever is playing, take a snapshot, and then deadlock it's progress through the video
-                sResponse = oGHTFU.GetURL("http://127.0.0.1:54758/requests/playlist.xml", 5000, 1, 1000)
+                sResponse = oGetHTMLFromURL.GetURL("http://127.0.0.1:54758/requests/playlist.xml", 5000, 1, 1000)
 
                 Dim currentPlaylistID As Long = -1
 
@@ -1663,9 +1622,9 @@ Public Class MediaCollection
 
                 If currentPlaylistID > -1 Then
                     'Pause playback 
-                    sResponse = oGHTFU.GetURL("http://127.0.0.1:54758/requests/status.xml?command=pl_pause&id=" & currentPlaylistID, 5000, 1, 1000)
+                    sResponse = oGetHTMLFromURL.GetURL("http://127.0.0.1:54758/requests/status.xml?command=pl_pause&id=" & currentPlaylistID, 5000, 1, 1000)
                     Thread.Sleep(10000)
-                    sResponse = oGHTFU.GetURL("http://127.0.0.1:54758/requests/status.xml?command=snapshot ", 5000, 1, 1000)
+                    sResponse = oGetHTMLFromURL.GetURL("http://127.0.0.1:54758/requests/status.xml?command=snapshot ", 5000, 1, 1000)
                     Thread.Sleep(10000)
                 End If
 
@@ -1673,23 +1632,23 @@ Public Class MediaCollection
 
             Try
                 ' VLC is stopped before the temp folder is read so the snapshot file is complete.
-                hProcess.Kill()
+                oProcess.Kill()
             Catch ex As Exception
                 'try kill process
             End Try
 
             Dim oDirTemp As New DirectoryInfo(Directory.GetCurrentDirectory & "\WWWRoot\mediaimages\temp\")
             Try
-                Dim arraFS As FileSystemInfo()
-                arraFS = oDirTemp.GetFileSystemInfos
-                Dim itemFS As FileSystemInfo
-                For Each itemFS In arraFS
-                    If itemFS.Attributes <> FileAttributes.Directory Then
+                Dim aTempFiles As FileSystemInfo()
+                aTempFiles = oDirTemp.GetFileSystemInfos
+                Dim oTempFile As FileSystemInfo
+                For Each oTempFile In aTempFiles
+                    If oTempFile.Attributes <> FileAttributes.Directory Then
                         ' Any file in the temp folder whose name contains the key is used, and
                         ' each match is saved in turn, so the last one processed wins. Each match
                         ' is deleted after saving.
-                        If InStr(itemFS.Name, sVidSnapShotExpectedFileStart) > 0 Then
-                            Dim img As System.Drawing.Image = System.Drawing.Image.FromFile(itemFS.FullName)
+                        If InStr(oTempFile.Name, sVidSnapShotExpectedFileStart) > 0 Then
+                            Dim img As System.Drawing.Image = System.Drawing.Image.FromFile(oTempFile.FullName)
                             oMediaItem.Dimensions = img.Width & "x" & img.Height
                             SaveMediaImage(img, oMediaItem, True)
                             Try
@@ -1698,7 +1657,7 @@ Public Class MediaCollection
                             Catch ex As Exception
                             End Try
                             Try
-                                Kill(itemFS.FullName)
+                                Kill(oTempFile.FullName)
                             Catch ex As Exception
                             End Try
 
@@ -1760,12 +1719,12 @@ Public Class MediaCollection
             'Local Media Persist Logic
             Try
                 System.IO.File.Copy(Directory.GetCurrentDirectory & "\mediacollection.bin", Directory.GetCurrentDirectory & "\mediacollection.bin.baktemp", True)
-            Catch ioEX As Exception
+            Catch ex As Exception
             End Try
 
             Try
                 Kill(Directory.GetCurrentDirectory & "\mediacollection.bin")
-            Catch EX6 As Exception
+            Catch ex As Exception
             End Try
 
             Dim oFilestream As FileStream
@@ -1797,29 +1756,29 @@ Public Class MediaCollection
                 'Delete any previous backup -- copy the last version to disk, creating a backup
                 Try
                     Kill(Directory.GetCurrentDirectory & "\mediacollection.bin.bak")
-                Catch ioEX As Exception
+                Catch ex As Exception
                 End Try
 
                 Try
                     System.IO.File.Copy(Directory.GetCurrentDirectory & "\mediacollection.bin.baktemp", Directory.GetCurrentDirectory & "\mediacollection.bin.bak", True)
-                Catch ioEX As Exception
+                Catch ex As Exception
                 End Try
 
             Else
                 'Restore the last version
                 Try
                     Kill(Directory.GetCurrentDirectory & "\mediacollection.bin")
-                Catch EX6 As Exception
+                Catch ex As Exception
                 End Try
                 Try
                     System.IO.File.Copy(Directory.GetCurrentDirectory & "\mediacollection.bin.baktemp", Directory.GetCurrentDirectory & "\mediacollection.bin", True)
-                Catch ioEX As Exception
+                Catch ex As Exception
                 End Try
             End If
 
             Try
                 Kill(Directory.GetCurrentDirectory & "\mediacollection.bin.baktemp")
-            Catch EX6 As Exception
+            Catch ex As Exception
             End Try
 
         Catch ex As Exception
