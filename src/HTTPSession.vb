@@ -80,7 +80,7 @@ Public Class HTTPSession
     End Function
 
     Public Sub New(ByVal bSSL As Boolean, ByVal oTCPClient As TcpClient, ByVal SSLCert As X509Certificate2, ByVal sLocalIPAddress As String, ByVal sPublicIPAddress As String)
-        Dim oCIPEP As IPEndPoint
+        Dim oClientEndPoint As IPEndPoint
         Dim saLocalIP() As String
         Dim saClientIP() As String
         Me.bSSL = bSSL
@@ -103,9 +103,9 @@ Public Class HTTPSession
         Me.sLocalIPAddress = sLocalIPAddress
         Me.sPublicIPAddress = sPublicIPAddress
 
-        oCIPEP = clientSocket.RemoteEndPoint
-        sClientIPAddress = oCIPEP.Address.ToString
-        sClientPort = oCIPEP.Port.ToString
+        oClientEndPoint = clientSocket.RemoteEndPoint
+        sClientIPAddress = oClientEndPoint.Address.ToString
+        sClientPort = oClientEndPoint.Port.ToString
 
         saLocalIP = Me.sLocalIPAddress.Split(".")
         saClientIP = sClientIPAddress.Split(".")
@@ -122,7 +122,7 @@ Public Class HTTPSession
     Public Sub ProcessRequest()
         Dim iRecCount As Long
         Dim iRetval As Integer
-        Dim b(5000) As Byte
+        Dim bBuffer(5000) As Byte
         Dim sReceive As String = ""
         Dim sHTTPRequest As String = ""
         Dim sMainPage As String = "default.htm"
@@ -155,7 +155,7 @@ Public Class HTTPSession
         Dim bValidBrowser As Boolean
         Dim lPos As Long
         Dim lTemp As Long
-        Dim sWortkFileSpec As String
+        Dim sWorkFileSpec As String
         Dim bSaveToLog As Boolean
         Dim sAuthorization As String
         Dim sDecodedUserName As String
@@ -229,12 +229,12 @@ Public Class HTTPSession
                     iRecCount = iRecCount + 1
                     'do this until the full package has arrived
                     If bSSL Then
-                        iRetval = oSSLStream.Read(b, 0, 5000)
+                        iRetval = oSSLStream.Read(bBuffer, 0, 5000)
                     Else
-                        iRetval = oStream.Read(b, 0, 5000)
+                        iRetval = oStream.Read(bBuffer, 0, 5000)
                     End If
                     If iRetval > 0 Then
-                        sReceive = sReceive & System.Text.ASCIIEncoding.ASCII.GetString(b, 0, iRetval)
+                        sReceive = sReceive & System.Text.ASCIIEncoding.ASCII.GetString(bBuffer, 0, iRetval)
                     End If
                     If sReceive = "" Then
                         bRemoteConnectionIsClosed = True
@@ -290,7 +290,7 @@ Public Class HTTPSession
                         sReceive = ""
                     End If
                     If sReceive <> "" Then
-                        sWortkFileSpec = Directory.GetCurrentDirectory() & "\WWWRoot\"
+                        sWorkFileSpec = Directory.GetCurrentDirectory() & "\WWWRoot\"
 
                         'Split header and content
                         sHTTPHeader = ""
@@ -399,7 +399,7 @@ Public Class HTTPSession
                                 If Not (sDecodedUserName = oSettings.GetSettings("WEBSERVERUSER") And sDecodedPassword = oSettings.GetSettings("WEBSERVERPASSWORD")) Then
                                     LogAdd(sClientIPAddress & " authentication failed " & sDecodedUserName)
                                     AuthenticationFailure(sClientIPAddress)
-                                    sendHTMLResponse(sWortkFileSpec, "error\401.htm", bClientIsLocal, "401 UNAUTHORIZED", "WWW-Authenticate: Basic realm=""Secure Area""" & vbCrLf, "", "", sBrowsername, sPlatform, colCookies, sHost, False, 0, 0, True, colHeaders, bHeadrequest)
+                                    sendHTMLResponse(sWorkFileSpec, "error\401.htm", bClientIsLocal, "401 UNAUTHORIZED", "WWW-Authenticate: Basic realm=""Secure Area""" & vbCrLf, "", "", sBrowsername, sPlatform, colCookies, sHost, False, 0, 0, True, colHeaders, bHeadrequest)
                                     Continue For
                                 Else
                                     AuthenticationSuccess(sClientIPAddress)
@@ -557,7 +557,7 @@ Public Class HTTPSession
                             End If
 
                             If bValidBrowser = False Then
-                                sendHTMLResponse(sWortkFileSpec, "unsupportedbrowser.htm", bClientIsLocal, "200 OK", "", sArgs, sReferer, sBrowsername, sPlatform, colCookies, sHost, False, 0, 0, True, colHeaders, bHeadrequest)
+                                sendHTMLResponse(sWorkFileSpec, "unsupportedbrowser.htm", bClientIsLocal, "200 OK", "", sArgs, sReferer, sBrowsername, sPlatform, colCookies, sHost, False, 0, 0, True, colHeaders, bHeadrequest)
                                 Continue For
                             End If
 
@@ -607,7 +607,7 @@ Public Class HTTPSession
 
                             'get the file
                             Try
-                                sendHTMLResponse(sWortkFileSpec, sHTTPRequest, bClientIsLocal, "200 OK", sAdditionalHTTPHeader, sArgs, sReferer, sBrowsername, sPlatform, colCookies, sHost, bIsRange, lRangeStart, lRangeEnd, bCloseRequested, colHeaders, bHeadrequest)
+                                sendHTMLResponse(sWorkFileSpec, sHTTPRequest, bClientIsLocal, "200 OK", sAdditionalHTTPHeader, sArgs, sReferer, sBrowsername, sPlatform, colCookies, sHost, bIsRange, lRangeStart, lRangeEnd, bCloseRequested, colHeaders, bHeadrequest)
                             Catch ex As Exception
                             End Try
                         End If
@@ -659,9 +659,9 @@ Public Class HTTPSession
         Catch ex As Exception
         End Try
 
-        Dim sme As String = "default"
+        Dim sThemeName As String = "default"
         Try
-            sme = colCookies.Item("themename")
+            sThemeName = colCookies.Item("themename")
         Catch ex As Exception
         End Try
         Try
@@ -780,7 +780,7 @@ Public Class HTTPSession
 
                 sHTMLPage = sHTMLPage.Replace("<!--MENU PLACEHOLDER-->", AddMenu(httpRequest, sBrowserName, sPlatform))
                 sHTMLPage = sHTMLPage.Replace("<!--SELF URL REFERENCE PLACEHOLDER-->", httpRequest)
-                sHTMLPage = sHTMLPage.Replace("<!--THEME CSS PLACEHOLDER-->", "theme/" & sme & "/mc_" & sme & ".css")
+                sHTMLPage = sHTMLPage.Replace("<!--THEME CSS PLACEHOLDER-->", "theme/" & sThemeName & "/mc_" & sThemeName & ".css")
                 If bClientIsOnLocalNetwork Then
                     sHTMLPage = sHTMLPage.Replace("<!--IP ADDRESS PLACEHOLDER-->", sLocalIPAddress)
                 Else
@@ -863,11 +863,10 @@ Public Class HTTPSession
 
                     Dim sRefererHTML As String = ""
                     If sReferer.ToLower = "artists.htm" Or sReferer.ToLower = "genres.htm" Or sReferer.ToLower = "albums.htm" Then
+                        Dim sRefererName As String = ""
                         saParts = sReferer.Split(".")
-                        Dim sReferer1 As String = ""
-                        saParts = sReferer.Split(".")
-                        sReferer1 = saParts(0)
-                        sRefererHTML = "<a href=""/" & sReferer & """>" & StrConv(sReferer1, VbStrConv.ProperCase) & "</a> > "
+                        sRefererName = saParts(0)
+                        sRefererHTML = "<a href=""/" & sReferer & """>" & StrConv(sRefererName, VbStrConv.ProperCase) & "</a> > "
                     End If
 
                     sHTMLPage = sHTMLPage.Replace("<!--REFERER PLACEHOLDER-->", sRefererHTML)
@@ -1352,7 +1351,7 @@ Public Class HTTPSession
                     End If
                 Catch ex As Exception
                 End Try
-                sHTMLPage = sHTMLPage.Replace("/*BACKGROUND IMAGE PLACEHOLDER*/", "background_" & sme & ".jpg")
+                sHTMLPage = sHTMLPage.Replace("/*BACKGROUND IMAGE PLACEHOLDER*/", "background_" & sThemeName & ".jpg")
 
                 Dim abContent() As Byte = System.Text.Encoding.UTF8.GetBytes(sHTMLPage)
 
@@ -1526,8 +1525,8 @@ Public Class HTTPSession
                         Dim colValues As New ArrayList
                         Dim sTemp As String
                         Try
-                            Dim oHTTP2 As GetHTMLFromURL = New GetHTMLFromURL
-                            sTemp = oHTTP2.GetURL("http://127.0.0.1:46875/requests/status.xml", 5000, 1, 1000)
+                            Dim oGetHTMLFromURL As GetHTMLFromURL = New GetHTMLFromURL
+                            sTemp = oGetHTMLFromURL.GetURL("http://127.0.0.1:46875/requests/status.xml", 5000, 1, 1000)
                             saParts = Split(sTemp, "</position>", , CompareMethod.Text)
                             saParts = Split(saParts(0), "<position>", , CompareMethod.Text)
                             sTemp = saParts(1).Trim
@@ -1748,19 +1747,18 @@ Public Class HTTPSession
                 If colArgs.Contains("callback") Then
 
                     Dim sCallback As String = RegularExpressions.Regex.Replace(colArgs.Item("callback"), "[^\w$.]", "")
-                    Dim sWikiCode As String = ""
-                    sWikiCode = ""
-                    sWikiCode &= "<html>" & vbCrLf
-                    sWikiCode &= "<head>" & vbCrLf
-                    sWikiCode &= "<script type=""text/javascript"">" & vbCrLf
-                    sWikiCode &= sCallback & "(""" & Web.HttpUtility.JavaScriptStringEncode(sHTMLPage) & """);" & vbCrLf
-                    sWikiCode &= "</script>" & vbCrLf
-                    sWikiCode &= "</head>" & vbCrLf
-                    sWikiCode &= "<body>" & vbCrLf
-                    sWikiCode &= "</body>" & vbCrLf
-                    sWikiCode &= "</html>" & vbCrLf
+                    Dim sCallbackPage As String = ""
+                    sCallbackPage &= "<html>" & vbCrLf
+                    sCallbackPage &= "<head>" & vbCrLf
+                    sCallbackPage &= "<script type=""text/javascript"">" & vbCrLf
+                    sCallbackPage &= sCallback & "(""" & Web.HttpUtility.JavaScriptStringEncode(sHTMLPage) & """);" & vbCrLf
+                    sCallbackPage &= "</script>" & vbCrLf
+                    sCallbackPage &= "</head>" & vbCrLf
+                    sCallbackPage &= "<body>" & vbCrLf
+                    sCallbackPage &= "</body>" & vbCrLf
+                    sCallbackPage &= "</html>" & vbCrLf
 
-                    Dim abContent() As Byte = System.Text.Encoding.UTF8.GetBytes(sWikiCode)
+                    Dim abContent() As Byte = System.Text.Encoding.UTF8.GetBytes(sCallbackPage)
 
                     'The ContentLength header is mandatory if you intend to turn off the ConnectionClose flag
                     bConnectionClose = True
@@ -1834,66 +1832,66 @@ Public Class HTTPSession
                 'The file is an asset file (or binary or another file)
                 Dim sSourceFilename As String
                 Dim sExtension As String
-                Dim sKey As String
+                Dim sMediaFilespec As String
                 sSourceFilename = sRootPath & httpRequest
                 saParts = httpRequest.Split(".")
                 sExtension = ""
                 sExtension = saParts(saParts.Length - 1)
                 If oMediaCollection.colAudioMediaTypes.Contains("." & sExtension) Then
-                    sKey = oMediaCollection.GetFilespecByKey(saParts(0))
-                    If sKey <> "" Then
-                        sSourceFilename = sKey
+                    sMediaFilespec = oMediaCollection.GetFilespecByKey(saParts(0))
+                    If sMediaFilespec <> "" Then
+                        sSourceFilename = sMediaFilespec
                     End If
                 End If
 
                 If InStr(saParts(0), "/") = 0 Then
                     If oMediaCollection.colPhotoTypes.Contains("." & sExtension) Then
-                        sKey = oMediaCollection.GetFilespecByKey(saParts(0))
-                        If sKey <> "" Then
-                            sSourceFilename = sKey
+                        sMediaFilespec = oMediaCollection.GetFilespecByKey(saParts(0))
+                        If sMediaFilespec <> "" Then
+                            sSourceFilename = sMediaFilespec
                         End If
                     End If
                 End If
 
                 If InStr(sSourceFilename.ToUpper, "DYNAMICFLASH.FLV") > 0 Then
-                    Dim b(1499) As Byte
+                    Dim bBuffer(1499) As Byte
                     Dim lTotalSent As Long = 0
                     Try
                         System.Threading.Thread.CurrentThread.Priority = Threading.ThreadPriority.AboveNormal
                     Catch ex As Exception
                     End Try
-                    Dim MSReqFromVLC As HttpWebRequest = WebRequest.Create("http://127.0.0.1:54759/stream.flv")
+                    Dim oVLCRequest As HttpWebRequest = WebRequest.Create("http://127.0.0.1:54759/stream.flv")
 
                     If colHeaders.Contains("user-agent") Then
-                        MSReqFromVLC.UserAgent = colHeaders.Item("user-agent")
+                        oVLCRequest.UserAgent = colHeaders.Item("user-agent")
                     Else
-                        MSReqFromVLC.UserAgent = "Mozilla/4.8 [en] (Windows NT 6.0; U) Win32 Netscape 4.8 (Windows Vista)"
+                        oVLCRequest.UserAgent = "Mozilla/4.8 [en] (Windows NT 6.0; U) Win32 Netscape 4.8 (Windows Vista)"
                     End If
                     If colHeaders.Contains("accept") Then
-                        MSReqFromVLC.Accept = colHeaders.Item("accept")
+                        oVLCRequest.Accept = colHeaders.Item("accept")
                     Else
-                        MSReqFromVLC.Accept = "text/html,application/xhtml+xml,application/xml;q=0.9,*/*;q=0.8"
+                        oVLCRequest.Accept = "text/html,application/xhtml+xml,application/xml;q=0.9,*/*;q=0.8"
                     End If
                     If colHeaders.Contains("accept-language") Then
-                        MSReqFromVLC.Headers.Add(Net.HttpRequestHeader.AcceptLanguage, colHeaders.Item("accept-language"))
+                        oVLCRequest.Headers.Add(Net.HttpRequestHeader.AcceptLanguage, colHeaders.Item("accept-language"))
                     Else
-                        MSReqFromVLC.Headers.Add(Net.HttpRequestHeader.AcceptLanguage, "en-us,en;q=0.5")
+                        oVLCRequest.Headers.Add(Net.HttpRequestHeader.AcceptLanguage, "en-us,en;q=0.5")
                     End If
                     If colHeaders.Contains("accept-encoding") Then
-                        MSReqFromVLC.Headers.Add(Net.HttpRequestHeader.AcceptEncoding, colHeaders.Item("accept-encoding"))
+                        oVLCRequest.Headers.Add(Net.HttpRequestHeader.AcceptEncoding, colHeaders.Item("accept-encoding"))
                     Else
-                        MSReqFromVLC.Headers.Add(Net.HttpRequestHeader.AcceptEncoding, "gzip, deflate")
+                        oVLCRequest.Headers.Add(Net.HttpRequestHeader.AcceptEncoding, "gzip, deflate")
                     End If
                     If colHeaders.Contains("accept-charset") Then
-                        MSReqFromVLC.Headers.Add(Net.HttpRequestHeader.AcceptCharset, colHeaders.Item("accept-charset"))
+                        oVLCRequest.Headers.Add(Net.HttpRequestHeader.AcceptCharset, colHeaders.Item("accept-charset"))
                     Else
-                        MSReqFromVLC.Headers.Add(Net.HttpRequestHeader.AcceptCharset, "ISO-8859-1,utf-8;q=0.7,*;q=0.7")
+                        oVLCRequest.Headers.Add(Net.HttpRequestHeader.AcceptCharset, "ISO-8859-1,utf-8;q=0.7,*;q=0.7")
                     End If
-                    MSReqFromVLC.Timeout = 30000
-                    MSReqFromVLC.ReadWriteTimeout = 30000
+                    oVLCRequest.Timeout = 30000
+                    oVLCRequest.ReadWriteTimeout = 30000
 
                     ' Send a request to VLC and  read a reply.
-                    Using MSRepFromVLC As WebResponse = MSReqFromVLC.GetResponse()
+                    Using oVLCResponse As WebResponse = oVLCRequest.GetResponse()
 
                     Dim sHTTPHead As String = ""
                     sHTTPHead = "HTTP/1.1 " & sResultCode & vbCrLf
@@ -1901,15 +1899,15 @@ Public Class HTTPSession
                     sHTTPHead = sHTTPHead & "Keep-Alive: timeout=300, max=300" & vbCrLf
                     sHTTPHead = sHTTPHead & "Connection: Keep-Alive" & vbCrLf
                     sHTTPHead = sHTTPHead & "Server: SpiffCast WebServer 1.0" & vbCrLf
-                    sHTTPHead = sHTTPHead & "Cache-Control:" & MSRepFromVLC.Headers.Item("Cache-Control") & vbCrLf
+                    sHTTPHead = sHTTPHead & "Cache-Control:" & oVLCResponse.Headers.Item("Cache-Control") & vbCrLf
                     sHTTPHead = sHTTPHead & "Content-Length: -1" & vbCrLf
-                    sHTTPHead = sHTTPHead & "Content-Type: " & MSRepFromVLC.ContentType & vbCrLf
+                    sHTTPHead = sHTTPHead & "Content-Type: " & oVLCResponse.ContentType & vbCrLf
                     'Add empty line to indiciate end of HTTP headers
                     sHTTPHead = sHTTPHead & vbCrLf
 
                     Dim bHTTPHead() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(sHTTPHead)
 
-                    Dim osVLCStream As Stream = MSRepFromVLC.GetResponseStream()
+                    Dim osVLCStream As Stream = oVLCResponse.GetResponseStream()
 
                     Dim lNrOfBytesReceived As Long = 0
 
@@ -1917,19 +1915,19 @@ Public Class HTTPSession
                         oSSLStream.Write(bHTTPHead, 0, bHTTPHead.Length)
                         oSSLStream.Flush()
                         While clientSocket.Connected
-                            lNrOfBytesReceived = osVLCStream.Read(b, 0, 1500)
+                            lNrOfBytesReceived = osVLCStream.Read(bBuffer, 0, 1500)
                             If lNrOfBytesReceived = 0 Then Exit While
                             lTotalSent = lTotalSent + lNrOfBytesReceived
-                            oSSLStream.Write(b, 0, lNrOfBytesReceived)
+                            oSSLStream.Write(bBuffer, 0, lNrOfBytesReceived)
                         End While
                     Else
                         oStream.Write(bHTTPHead, 0, bHTTPHead.Length)
                         oStream.Flush()
                         While clientSocket.Connected
-                            lNrOfBytesReceived = osVLCStream.Read(b, 0, 1500)
+                            lNrOfBytesReceived = osVLCStream.Read(bBuffer, 0, 1500)
                             If lNrOfBytesReceived = 0 Then Exit While
                             lTotalSent = lTotalSent + lNrOfBytesReceived
-                            oStream.Write(b, 0, lNrOfBytesReceived)
+                            oStream.Write(bBuffer, 0, lNrOfBytesReceived)
                         End While
                     End If
                     End Using
@@ -1942,9 +1940,9 @@ Public Class HTTPSession
 
                     If InStr(saParts(0), "/") = 0 Then
                         If sExtension.ToUpper.EndsWith("FLV") Then
-                            sKey = oMediaCollection.GetFilespecByKey(saParts(0))
-                            If sKey <> "" Then
-                                sSourceFilename = sKey
+                            sMediaFilespec = oMediaCollection.GetFilespecByKey(saParts(0))
+                            If sMediaFilespec <> "" Then
+                                sSourceFilename = sMediaFilespec
                             End If
                         End If
                     End If
@@ -2263,7 +2261,7 @@ Public Class HTTPSession
     End Function
 
     Function ItemHTMLPhotoAlbum(ByVal sPage As String, ByRef oMediaItem As MediaItem) As String
-        Dim lTotalSongs As Long
+        Dim lTotalImages As Long
         Dim sReturn As String = ""
 
         sPage = sPage.ToUpper
@@ -2279,9 +2277,9 @@ Public Class HTTPSession
         sReturn &= "<a href=""photos.htm?albumfilter=" & Web.HttpUtility.UrlEncode(oMediaItem.Album) & """> " & oMediaItem.Album & "</a><br />" & vbCrLf
         sReturn &= "</div>" & vbCrLf
         sReturn &= "<div class=""itemdetail"">" & vbCrLf
-        lTotalSongs = oMediaCollection.GetAlbumItemCount("PHOTO", oMediaItem.Album)
-        sReturn &= lTotalSongs & " image"
-        If lTotalSongs <> 1 Then
+        lTotalImages = oMediaCollection.GetAlbumItemCount("PHOTO", oMediaItem.Album)
+        sReturn &= lTotalImages & " image"
+        If lTotalImages <> 1 Then
             sReturn &= "s"
         End If
         sReturn &= "<br />" & vbCrLf
@@ -2333,17 +2331,17 @@ Public Class HTTPSession
         sReturn &= "<div class=""itempic"">" & vbCrLf
         Try
             Dim oFileInfo As FileInfo
-            Dim fBig As System.Drawing.Image
+            Dim imgBig As System.Drawing.Image
             oFileInfo = New FileInfo(Directory.GetCurrentDirectory() & "\WWWRoot\theme\" & sThemeName & "\" & sThemeName & "_small.jpg")
             If oFileInfo.Exists Then
                 bThumbOK = True
             Else
-                fBig = System.Drawing.Image.FromFile((Directory.GetCurrentDirectory() & "\WWWRoot\theme\" & sThemeName & "\" & sThemeName & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
-                If oMediaCollection.SaveThumbnail(fBig, Directory.GetCurrentDirectory() & "\WWWRoot\theme\" & sThemeName & "\" & sThemeName & "_small.jpg", 64) Then
+                imgBig = System.Drawing.Image.FromFile((Directory.GetCurrentDirectory() & "\WWWRoot\theme\" & sThemeName & "\" & sThemeName & "_big.jpg").Replace("\"c, Path.DirectorySeparatorChar))
+                If oMediaCollection.SaveThumbnail(imgBig, Directory.GetCurrentDirectory() & "\WWWRoot\theme\" & sThemeName & "\" & sThemeName & "_small.jpg", 64) Then
                     bThumbOK = True
                 End If
-                fBig.Dispose()
-                fBig = Nothing
+                imgBig.Dispose()
+                imgBig = Nothing
             End If
         Catch ex As Exception
         End Try
@@ -2410,7 +2408,7 @@ Public Class HTTPSession
     End Function
 
     Function ItemHTMLVideoAlbum(ByVal sPage As String, ByRef oMediaItem As MediaItem) As String
-        Dim lTotalSongs As Long
+        Dim lTotalVideos As Long
         Dim sReturn As String = ""
 
         sPage = sPage.ToUpper
@@ -2426,9 +2424,9 @@ Public Class HTTPSession
         sReturn &= "<a href=""videos.htm?albumfilter=" & Web.HttpUtility.UrlEncode(oMediaItem.Album) & """> " & oMediaItem.Album & "</a><br />" & vbCrLf
         sReturn &= "</div>" & vbCrLf
         sReturn &= "<div class=""itemdetail"">" & vbCrLf
-        lTotalSongs = oMediaCollection.GetAlbumItemCount("VIDEO", oMediaItem.Album)
-        sReturn &= lTotalSongs & " video"
-        If lTotalSongs <> 1 Then
+        lTotalVideos = oMediaCollection.GetAlbumItemCount("VIDEO", oMediaItem.Album)
+        sReturn &= lTotalVideos & " video"
+        If lTotalVideos <> 1 Then
             sReturn &= "s"
         End If
         sReturn &= "<br />" & vbCrLf
@@ -2508,12 +2506,12 @@ Public Class HTTPSession
         Dim lTemp As Long
         Dim bFoundOther As Boolean = False
         Dim bFoundFirst As Boolean = False
-        Dim sTemp2 As String
+        Dim sStartCharacter As String
 
-        For Each sTemp2 In arrListStartsWith
-            If Asc(sTemp2) >= Asc("A") And Asc(sTemp2) <= Asc("Z") Then
+        For Each sStartCharacter In arrListStartsWith
+            If Asc(sStartCharacter) >= Asc("A") And Asc(sStartCharacter) <= Asc("Z") Then
                 If Not bFoundFirst Then
-                    sRetFirstFilter = sTemp2
+                    sRetFirstFilter = sStartCharacter
                     bFoundFirst = True
                 End If
             Else
