@@ -13,7 +13,7 @@ Public Class RYBColor
     Private bussy As Boolean = False
     Private webSnap As Boolean = False
     Private usedPreset As String = "default"
-    Private sliderVal As Double = 0.0
+    Private spreadFactor As Double = 0.0
     Private bUseComplement As Boolean
     Friend colWheel As New Collection
     Public varPresets As New Collection
@@ -86,7 +86,7 @@ Public Class RYBColor
         Me.bUseComplement = bUseComplement And usedScheme = "analog"
 
         'setspread - the difference between tringle,tetarda and x-color scheme
-        sliderVal = dSpread
+        spreadFactor = dSpread
 
 
         webSnap = bWebColors
@@ -154,7 +154,7 @@ Public Class RYBColor
     Public Sub setSpread(ByVal dSpread As Double)
         If dSpread < 0 Then dSpread = 0
         If dSpread > 1 Then dSpread = 1
-        sliderVal = dSpread
+        spreadFactor = dSpread
         createScheme(False)
     End Sub
 
@@ -191,7 +191,7 @@ Public Class RYBColor
             usedColors = 3
             ' Example: spread 0.5 gives angle 30, so the two companions sit at 150 and 210 degrees
             ' from the base. Spread 0 puts both opposite the base.
-            angle = 60 * sliderVal  'variable Winkeländerung  0 bis 60°   -> ergibt 60 bis 180°
+            angle = 60 * spreadFactor  'variable Winkeländerung  0 bis 60°   -> ergibt 60 bis 180°
             col(1).setBaseColor(H)
             col(1).rotate(180 - angle)
             col(2).setBaseColor(H)
@@ -201,7 +201,7 @@ Public Class RYBColor
             usedColors = 4
             ' With spread 0, col(2) lands opposite the base next to col(1), and col(3) sits on the
             ' base hue itself.
-            angle = 90 * sliderVal  'variable Winkeländerung  0 bis 90°   -> ergibt 90 bis 180°
+            angle = 90 * spreadFactor  'variable Winkeländerung  0 bis 90°   -> ergibt 90 bis 180°
             col(1).setBaseColor(H)
             col(1).rotate(180)
             col(2).setBaseColor(H)
@@ -211,7 +211,7 @@ Public Class RYBColor
 
         ElseIf usedScheme = "analog" Then
             usedColors = 3
-            angle = 60 * sliderVal  'variable Winkeländerung  0 bis 60°   -> ergibt 60 bis 120°
+            angle = 60 * spreadFactor  'variable Winkeländerung  0 bis 60°   -> ergibt 60 bis 120°
             col(1).setBaseColor(H)
             col(1).rotate(angle)
             col(2).setBaseColor(H)
@@ -309,34 +309,34 @@ Public Class RYBColor
         Dim HSV = RGB2HSV(r / 255, g / 255, b / 255)
         Dim H = HSV(0)
 
-        Dim res1 As Double(), hsvRes As Double(), tmp As Double
-        Dim lo As Double = 0, li As Integer = 0, hi As Double = 1000
-        Dim hHue As Integer, finalHue As Double, partVal As Double, liS As Double, liV As Double
+        Dim wheelEntry As Double(), hsvRes As Double(), wheelHue As Double
+        Dim lo As Double = 0, loKey As Integer = 0, hi As Double = 1000
+        Dim hiKey As Integer, finalHue As Double, partVal As Double, mainS As Double, mainV As Double
 
-        ' Finds the scanned wheel entries whose own RGB hue brackets H from below (lo, key li) and
-        ' above (hi, key hHue), then maps H linearly between their keys. Yellow FFFF00 has RGB hue
+        ' Finds the scanned wheel entries whose own RGB hue brackets H from below (lo, key loKey) and
+        ' above (hi, key hiKey), then maps H linearly between their keys. Yellow FFFF00 has RGB hue
         ' 60, which matches entry "120" exactly, so it lands at 120 on this wheel.
         For i As Integer = 0 To 345 Step 15
             'Farbe mit selbem HSV-Wert(Hue) finden
-            res1 = colWheel(CStr(i))
-            hsvRes = RGB2HSV(res1(0) / 255, res1(1) / 255, res1(2) / 255)
-            tmp = hsvRes(0)
+            wheelEntry = colWheel(CStr(i))
+            hsvRes = RGB2HSV(wheelEntry(0) / 255, wheelEntry(1) / 255, wheelEntry(2) / 255)
+            wheelHue = hsvRes(0)
 
-            If (tmp >= lo And tmp <= H) Then
-                lo = tmp
-                li = i
+            If (wheelHue >= lo And wheelHue <= H) Then
+                lo = wheelHue
+                loKey = i
             End If
 
-            If (tmp <= hi And tmp >= H) Then
-                hi = tmp
-                hHue = i
+            If (wheelHue <= hi And wheelHue >= H) Then
+                hi = wheelHue
+                hiKey = i
             End If
         Next
 
         'Spezialfall:  letzter Winkel (als 360° ansehen)
         If hi = 0 Or hi > 360 Then
             hi = 360
-            hHue = 360
+            hiKey = 360
         End If
 
         'subCalculation
@@ -346,18 +346,18 @@ Public Class RYBColor
             partVal = 0
         End If
 
-        finalHue = Math.Round(li + (partVal * (hHue - li)))
+        finalHue = Math.Round(loKey + (partVal * (hiKey - loKey)))
 
         If finalHue > 360 Then finalHue -= 360
         If finalHue < 0 Then finalHue += 360
 
-        liS = HSV(1)
-        liV = HSV(2)
+        mainS = HSV(1)
+        mainV = HSV(2)
 
         varPresets.Remove("work")
         ' Variants: (S, V), (S, 0.7V), (0.25S, full value), (0.5S, full value). All are
         ' non-negative, so they are used as absolute values.
-        varPresets.Add(New Double() {liS, liV, liS, liV * 0.7, liS * 0.25, 1, liS * 0.5, 1}, "work")
+        varPresets.Add(New Double() {mainS, mainV, mainS, mainV * 0.7, mainS * 0.25, 1, mainS * 0.5, 1}, "work")
 
         'ColorHue übertragen - Variante false -> kein Defaultreset
         setMainColor(finalHue, True)
