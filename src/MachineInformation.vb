@@ -215,7 +215,7 @@ Public Class MachineInformation
                 Try
                     If MyAdapter.ConnectionStatus.ToUpper() = "CONNECTED" Then
                         Dim Pinged As Boolean = False
-                        Dim PingTimedOut As Boolean = False
+                        Dim PingSucceeded As Boolean = False
                         Dim GatewayAddress As String
                         GatewayAddress = ""
                         For Each MyNetworkInterface As NetworkInterface In NetworkInterfaces
@@ -243,7 +243,7 @@ Public Class MachineInformation
                                                 ' Only the first usable gateway of an adapter is
                                                 ' pinged, with a 5000 ms timeout that matches the "5
                                                 ' seconds" in the descriptions.
-                                                PingTimedOut = My.Computer.Network.Ping(GatewayAddress, 5000)
+                                                PingSucceeded = My.Computer.Network.Ping(GatewayAddress, 5000)
                                             Catch ex As Exception
                                             End Try
                                             Exit For
@@ -256,10 +256,9 @@ Public Class MachineInformation
                             End If
                         Next
                         If Pinged And GatewayAddress <> "" Then
-                            ' My.Computer.Network.Ping returns True when the gateway replied, so
-                            ' despite its name PingTimedOut is True on success. This Not branch is
-                            ' the failed ping, scored 0.
-                            If Not PingTimedOut Then
+                            ' My.Computer.Network.Ping returns True when the gateway replied. This
+                            ' Not branch is the failed ping, scored 0.
+                            If Not PingSucceeded Then
                                 Cnt += 1
                                 Dim Attribute As MachineAttribute
                                 Attribute = New MachineAttribute()
