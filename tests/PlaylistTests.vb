@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' Playlists through the running web server as the page script drives it (J23, J24).
+''' Playlists through the running web server as the page script drives it.
 ''' </summary>
 <Collection("Program")> _
 Public Class PlaylistTests

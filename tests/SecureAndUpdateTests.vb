@@ -7,7 +7,7 @@ Imports System.Windows.Forms
 Imports SpiffCast
 
 ''' <summary>
-''' HTTPS pages (J30), the TLS relay to the encoder (J29) and resource updates through a proxy (J32).
+''' HTTPS pages, the TLS relay to the encoder and resource updates through a proxy.
 ''' </summary>
 <Collection("Program")> _
 Public Class SecureAndUpdateTests

@@ -3,7 +3,7 @@ Imports System.Threading
 Imports SpiffCast
 
 ''' <summary>
-''' Streaming through the VLC stand-in and the remote control through uutx (issue 6): args go over
+''' Streaming through the VLC stand-in and the remote control through uutx: args go over
 ''' HTTP as the pages send them, WebServer.ProcessArgs runs them, and the tests read what the
 ''' stand-ins did. Each test stops its stream.
 ''' </summary>

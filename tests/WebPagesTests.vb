@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' The WWWRoot views, themes and file serving through the running web server (issue 3: J8-J18).
+''' The WWWRoot views, themes and file serving through the running web server.
 ''' </summary>
 <Collection("Program")> _
 Public Class WebPagesTests
@@ -26,7 +26,7 @@ Public Class WebPagesTests
     End Function
 
     <Fact()> _
-    Public Sub J9SongsPageFiltersAndLinksBackToTheReferer()
+    Public Sub SongsPageFiltersAndLinksBackToTheReferer()
         Assert.Equal({"Come Together"}, Songs(""))
         Assert.Equal({"Come Together", "Something"}, Songs("?genrefilter=Rock"))
         Assert.Equal({"1999"}, Songs("?artistfilter=Prince"))
@@ -47,7 +47,7 @@ Public Class WebPagesTests
     End Sub
 
     <Fact()> _
-    Public Sub J10AlbumsArtistsAndGenresByLetter()
+    Public Sub AlbumsArtistsAndGenresByLetter()
         Dim sAlbums As String = Page("albums.htm")
         Assert.Contains("songs.htm?albumfilter=Abbey+Road", sAlbums)
         Assert.Contains("2 tracks", sAlbums)
@@ -67,7 +67,7 @@ Public Class WebPagesTests
     End Sub
 
     <Fact()> _
-    Public Sub J11PhotosAndPhotoAlbums()
+    Public Sub PhotosAndPhotoAlbums()
         Dim sPhotos As String = Page("photos.htm?titlestartswithfilter=B")
         Assert.Contains("beach", sPhotos)
         Assert.Contains("200x100", sPhotos)
@@ -81,7 +81,7 @@ Public Class WebPagesTests
     End Sub
 
     <Fact()> _
-    Public Sub J12VideosVideoAlbumsAndTheVideoDetail()
+    Public Sub VideosVideoAlbumsAndTheVideoDetail()
         Dim sClipKey As String = Key(Path.Combine("media", "Clips", "clip.mp4"))
         Assert.Contains("videodetail.htm?videokey=" & sClipKey, Page("videos.htm"))
         Dim sAlbums As String = Page("video_albums.htm")
@@ -97,20 +97,20 @@ Public Class WebPagesTests
     End Sub
 
     <Fact()> _
-    Public Sub J13LiveVideoPageCarriesTheSourceSize()
+    Public Sub LiveVideoPageCarriesTheSourceSize()
         Dim sPage As String = Page("livevideo.htm")
         Assert.Contains("Source: 320x240", sPage)
         Assert.Contains("openplayer('live', '100', '320', '240'", sPage)
     End Sub
 
     <Fact()> _
-    Public Sub J14AboutShowsTheAboutText()
+    Public Sub AboutShowsTheAboutText()
         Assert.False(String.IsNullOrEmpty(GlobalVariables.gsAboutText))
         Assert.Contains(Web.HttpUtility.HtmlEncode(GlobalVariables.gsAboutText.Split(vbCr)(0)), Page("about.htm"))
     End Sub
 
     <Fact()> _
-    Public Sub J15ThemeCssIsFilledAndThemesPageListsBothAndCookiePicksOne()
+    Public Sub ThemeCssIsFilledAndThemesPageListsBothAndCookiePicksOne()
         Dim sCss As String = Page("theme/default/mc_default.css")
         Assert.DoesNotContain("PLACEHOLDER", sCss)
         Assert.Contains("url(background_default.jpg)", sCss)
@@ -141,7 +141,7 @@ Public Class WebPagesTests
     End Sub
 
     <Fact()> _
-    Public Sub J16FilesByPathAndKeyRangesHeadMissingAndOutsideTheRoot()
+    Public Sub FilesByPathAndKeyRangesHeadMissingAndOutsideTheRoot()
         Assert.Equal(WorkFile("WWWRoot", "scripts", "spiffcast.js"), ProgramFixture.Request("scripts/spiffcast.js").Body)
         Dim sSong As String = Path.Combine("media", "Abbey Road", "something.mp3")
         Dim abSong() As Byte = WorkFile(sSong)
@@ -171,7 +171,7 @@ Public Class WebPagesTests
     End Sub
 
     <Fact()> _
-    Public Sub J8UnknownAgentGetsUnsupportedBrowserAndABrowserGetsItsCookies()
+    Public Sub UnknownAgentGetsUnsupportedBrowserAndABrowserGetsItsCookies()
         Dim oCurl As HttpAnswer = ProgramFixture.Request("about.htm", sUserAgent:="curl/7.88.1")
         Assert.Contains("Unsupported browser", oCurl.Text)
         Assert.DoesNotContain(GlobalVariables.gsAboutText, oCurl.Text)
@@ -181,7 +181,7 @@ Public Class WebPagesTests
     End Sub
 
     <Fact()> _
-    Public Sub J17APageHoldingPlaylistUrlGetsTheGuardsPage()
+    Public Sub APageHoldingPlaylistUrlGetsTheGuardsPage()
         Dim sFile As String = Path.Combine(ProgramFixture.WorkDir, "WWWRoot", "guarded.htm")
         File.WriteAllText(sFile, "<html><body>var playlist_url = 'x';</body></html>")
         Try
@@ -195,7 +195,7 @@ Public Class WebPagesTests
     End Sub
 
     <Fact()> _
-    Public Sub J18DonateButtonAndTheFiveAmounts()
+    Public Sub DonateButtonAndTheFiveAmounts()
         Assert.Contains("location='paypaldonate.htm'", Page("about.htm"))
         Assert.Equal(200, ProgramFixture.Request("paypaldonate.gif").Status)
         Dim sDonate As String = Page("paypaldonate.htm")
