@@ -24,7 +24,7 @@ Public Class WebServer
     Private tcpListenerVLCProxy As System.Net.Sockets.TcpListener
 
     Private SSLCert As New X509Certificate2
-    Private aMachineInfo As New MachineInformation
+    Private oMachineInfo As New MachineInformation
 
     Public Property PublicIPAddress() As String
         Get
@@ -358,7 +358,7 @@ Public Class WebServer
                             Dim lCoreCount As Long = 0
                             Dim lCore As Long
 
-                            For Each oProcessor In aMachineInfo.CPU.Processors
+                            For Each oProcessor In oMachineInfo.CPU.Processors
 
                                 If oProcessor.NumberOfCores = 0 Then
                                     oProcessor.NumberOfCores = 1
